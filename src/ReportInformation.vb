@@ -68,10 +68,10 @@ Public Class ReportInformation
   Public is_default As Boolean = False
 
   <DataMember()>
-  Public report_engine_type As XPressReports.modXPressReportsEnums.ReportEngine
+  Public report_engine_type As Global.XPressReports.modXPressReportsEnums.ReportEngine
 
   <DataMember()>
-  Public report_file_type As XPressReports.modXPressReportsEnums.OUTPUTMODES
+  Public report_file_type As Global.XPressReports.modXPressReportsEnums.OUTPUTMODES
 
   <DataMember()>
   Public visible As Boolean
@@ -194,7 +194,7 @@ Public Class ReportInformation
     version = NullToInteger(dtReports(0)("version"), -1)
     is_default = NullToBoolean(dtReports(0)("is_default"))
     visible = NullToBoolean(dtReports(0)("visible"))
-    report_engine_type = NullToInteger(dtReports(0)("report_engine_type"), XPressReports.modXPressReportsEnums.ReportEngine.Reportman)
+    report_engine_type = NullToInteger(dtReports(0)("report_engine_type"), Global.XPressReports.modXPressReportsEnums.ReportEngine.ReportManager)
     report_file_type = NullToInteger(dtReports(0)("report_file_type"), -1)
     sort_order = NullToInteger(dtReports(0)("sort_order"), -1)
     name = NullToString(dtReports(0)("name"), "")

@@ -6,6 +6,8 @@ Imports Ralvaria.Utilities.modsysUtilities
 <ServiceContract([Namespace]:="XPR", CallbackContract:=GetType(IXPressReportsCallbacks))> Public Interface IXPressReports
     Inherits IcDbReports
     Function GetCallbackChannel() As IXPressReportsCallbacks
+    Property g_bAllowDefaultReportChanges As Boolean
+    Property g_AllowReportsChanges As Boolean
 
     <OperationContract()> Sub SubscribeClient()
     <OperationContract()> Sub UnsubscribeClient()

@@ -503,7 +503,7 @@ Public Class XPressReports
 			Channel.UnsubscribeClient()
 		End Sub
 
-		Public Function GetCallbackChannel() As IXPressReportsCallbacks
+		Public Function GetCallbackChannel() As IXPressReportsCallbacks Implements IXPressReports.GetCallbackChannel
 			Throw New NotImplementedException()
 		End Function
 	End Class
@@ -1326,8 +1326,8 @@ Public Class XPressReports
 		Dim dt As DataTable = Nothing
 
 
-		If rep.report_engine_type = modXPressReportsEnums.ReportEngine.BuiltIn Then
-			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.BASIC Or
+		If rep.report_engine_type = modXPressReportsEnums.ReportEngine.GridView Then
+			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Or
 				rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.EXCEL Then
 				Dim sErl As String = ""
 				dt = g_DbAppConn.GetDataTableBySQL(sSQL, Nothing, Nothing, sErl)
@@ -1341,8 +1341,8 @@ Public Class XPressReports
 			End If
 		End If
 
-		If rep.report_engine_type = modXPressReportsEnums.ReportEngine.BuiltIn Then
-			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.BASIC Then
+		If rep.report_engine_type = modXPressReportsEnums.ReportEngine.GridView Then
+			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Then
 				Dim sb As New StringBuilder
 				'build csv file headers
 				For Each dc As DataColumn In dt.Columns
@@ -1407,7 +1407,7 @@ Public Class XPressReports
 				Using sms As New IO.MemoryStream(baParamData)
 					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpppreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
 				End Using
-			ElseIf rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.BASIC Then
+			ElseIf rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Then
 				If eOutputType < 0 Then eOutputType = modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_CSV
 				Using sms As New IO.MemoryStream(baParamData)
 					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpppreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
@@ -2797,7 +2797,7 @@ Public Class XPressReports
 	''' For the IXPressReports Client COntext - 
 	''' </summary>
 	''' <returns>The Client that you can send things to!</returns>
-	Public Function GetCallbackChannel() As IXPressReportsCallbacks
+	Public Function GetCallbackChannel() As IXPressReportsCallbacks Implements IXPressReports.GetCallbackChannel
 		Return m_callbackClient
 	End Function
 

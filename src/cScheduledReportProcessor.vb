@@ -24,7 +24,7 @@ Public Class cScheduledReportProcessor
 
     Private Shared Sub RaiseErrorLog(ByVal sErrorMessage As String, ByVal iType As LOG_TYPE)
         If m_ErrorHandler IsNot Nothing Then
-            m_ErrorHandler(sErrorMessage, iType, LOG_SOURCE.XPRESSREPORTS)
+            m_ErrorHandler(sErrorMessage, iType, LOG_SOURCE.XPRESS_REPORTS)
         End If
     End Sub
 
@@ -76,7 +76,7 @@ Public Class cScheduledReportProcessor
                     End If
                 Catch ex As Exception
                     If lErrorHandler IsNot Nothing Then
-                        lErrorHandler("Failed to add Startup Import Job for scheduled report " & iID & " : " & ex.Message, LOG_TYPE.ERR, LOG_SOURCE.XPRESSREPORTS)
+                        lErrorHandler("Failed to add Startup Import Job for scheduled report " & iID & " : " & ex.Message, LOG_TYPE.ERROR_LOG, LOG_SOURCE.XPRESS_REPORTS)
                     End If
                 End Try
                 ' Counts every row read, whether or not its interval parsed.
@@ -86,7 +86,7 @@ Public Class cScheduledReportProcessor
             cReportTimer.Start()
         End If
         If lErrorHandler IsNot Nothing Then
-            lErrorHandler(iCount.ToString & " Reports Timers Setup Correctly", LOG_TYPE.DEBUG, LOG_SOURCE.XPRESSREPORTS)
+            lErrorHandler(iCount.ToString & " Reports Timers Setup Correctly", LOG_TYPE.DEBUG_INFO, LOG_SOURCE.XPRESS_REPORTS)
         End If
     End Sub
     ''' <summary>
@@ -146,11 +146,11 @@ Public Class cScheduledReportProcessor
     ''' Reports are run by the job delegates added in SetupReportsTimer. This handler only logs.
     ''' </summary>
     Sub ScheduletimerElapsed(ByVal sender As System.Object, ByVal e As Schedule.ScheduledEventArgs)
-        RaiseErrorLog("Scheduled Timer Elapsed:" & e.EventTime, LOG_TYPE.DEBUG)
+        RaiseErrorLog("Scheduled Timer Elapsed:" & e.EventTime, LOG_TYPE.DEBUG_INFO)
     End Sub
 
     Sub ScheduleTimerError(ByVal sender As System.Object, ByVal e As Schedule.ExceptionEventArgs)
-        RaiseErrorLog("Scheduled Timer Error in XPressReports:" & Microsoft.VisualBasic.vbCrLf & GetExceptionText(e.Error), LOG_TYPE.ERR)
+        RaiseErrorLog("Scheduled Timer Error in XPressReports:" & Microsoft.VisualBasic.vbCrLf & GetExceptionText(e.Error), LOG_TYPE.ERROR_LOG)
     End Sub
 
     ''' <summary>
@@ -165,9 +165,9 @@ Public Class cScheduledReportProcessor
             ' sErr is passed for both messages, so success and failure record the same text.
             sr.UpdateStatus(bRes, sErr, sErr)
             If bRes Then
-                RaiseErrorLog("RunScheduledReport Success " & sr.name & vbCrLf & sErr, LOG_TYPE.DEBUG)
+                RaiseErrorLog("RunScheduledReport Success " & sr.name & vbCrLf & sErr, LOG_TYPE.DEBUG_INFO)
             Else
-                RaiseErrorLog("RunScheduledReport Error " & sr.name & vbCrLf & sErr, LOG_TYPE.ERR)
+                RaiseErrorLog("RunScheduledReport Error " & sr.name & vbCrLf & sErr, LOG_TYPE.ERROR_LOG)
             End If
 
         End If
@@ -189,7 +189,7 @@ Public Class cScheduledReportProcessor
                 For Each oHoliday As Holiday In sr.liHolidays
                     If Now.Date >= oHoliday.start_date.Date And Now.Date <= oHoliday.end_date.Date Then
                         sErr = " Holiday - " & oHoliday.name & "( " & oHoliday.start_date & "-" & oHoliday.end_date & " ) applicable for scheduled report. Not Running now. " & sr.id & ":" & sr.name
-                        DatabaseLogger.AddToDatabaseLog(sErr, LOG_TYPE.DEBUG, LOG_SOURCE.XPRESSREPORTS)
+                        DatabaseLogger.AddToDatabaseLog(sErr, LOG_TYPE.DEBUG_INFO, LOG_SOURCE.XPRESS_REPORTS)
                         bRes = False
                         ' A skipped run returns False with sErr set, so the caller records it as a
                         ' failure.
@@ -202,7 +202,7 @@ Public Class cScheduledReportProcessor
             If sr.exclude_timeframe_enabled Then
                 If Now.Date >= sr.exclude_timeframe_start_date.Date And Now.Date <= sr.exclude_timeframe_end_date.Date Then
                     sErr = "This Date Range is Excluded by the Scheduled Report. Not Running now. " & sr.id & ":" & sr.name
-                    DatabaseLogger.AddToDatabaseLog(sErr, LOG_TYPE.DEBUG, LOG_SOURCE.XPRESSREPORTS)
+                    DatabaseLogger.AddToDatabaseLog(sErr, LOG_TYPE.DEBUG_INFO, LOG_SOURCE.XPRESS_REPORTS)
                     bRes = False
                     RunScheduledReportByRep = bRes
                     Exit Function

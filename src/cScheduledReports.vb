@@ -139,7 +139,7 @@ Public Class ScheduledReport
     ''' (timespan_custom_relative_now) and the saved start and end, then applies that gap to the
     ''' current time. Other ranges come from ConvertTimeSpanTextToDates.
     ''' </summary>
-    Private Sub BuildThisReportDateTimes(tt As XPressReports.modXPressReportsEnums.DATE_RANGES, ByRef dtStart As Date, ByRef dtEnd As Date)
+    Private Sub BuildThisReportDateTimes(tt As Global.XPressReports.modXPressReportsEnums.DATE_RANGES, ByRef dtStart As Date, ByRef dtEnd As Date)
         If tt = modXPressReportsEnums.DATE_RANGES.CUSTOM_RANGE Then
             If Me.timespan_custom_is_relative_date = True Then
                 Dim dStartSpan As TimeSpan = New TimeSpan()

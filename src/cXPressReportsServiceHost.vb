@@ -43,9 +43,9 @@ Public Class cXPressReportsServiceHost
     Public Sub WriteLog(ByVal sMsg As String, Optional ByVal eType As EventLogEntryType = EventLogEntryType.Information)
         If MyBase.m_Logger IsNot Nothing Then
             If (eType = EventLogEntryType.Information) Then
-                MyBase.m_Logger(sMsg, LOG_TYPE.DEBUG, LOG_SOURCE.XPRESSREPORTS)
+                MyBase.m_Logger(sMsg, LOG_TYPE.DEBUG_INFO, LOG_SOURCE.XPRESS_REPORTS)
             Else
-                MyBase.m_Logger(sMsg, LOG_TYPE.ERR, LOG_SOURCE.XPRESSREPORTS)
+                MyBase.m_Logger(sMsg, LOG_TYPE.ERROR_LOG, LOG_SOURCE.XPRESS_REPORTS)
             End If
         End If
     End Sub

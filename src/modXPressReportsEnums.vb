@@ -90,5 +90,11 @@ Public Module modXPressReportsEnums
         SELECTING_RECORD = 4
     End Enum
 
+    Public Enum ReportAlertTypes
+        ALERT_EMAIL = 0
+        ALERT_FILE = 1
+        ALERT_EMAILFILE = 2
+    End Enum
+
 
 End Module
