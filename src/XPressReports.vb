@@ -73,9 +73,11 @@ Public Class XPressReports
 			ntbTCP.Security.Mode = Global.System.ServiceModel.SecurityMode.TransportWithMessageCredential
 			ntbTCP.MaxReceivedMessageSize = Integer.MaxValue  'Send Larger Data Sets To Client in Multiple Calls
 		End If
-		ntbTCP.ReliableSession.Enabled = True
-		ntbTCP.ReliableSession.Ordered = True
-		ntbTCP.ReliableSession.InactivityTimeout = New TimeSpan(0, 5, 0)
+		If ntbTCP.ReliableSession IsNot Nothing Then
+			ntbTCP.ReliableSession.Enabled = True
+			ntbTCP.ReliableSession.Ordered = True
+			ntbTCP.ReliableSession.InactivityTimeout = New TimeSpan(0, 5, 0)
+		End If
 		Return ntbTCP
 	End Function
 
@@ -1328,7 +1330,8 @@ Public Class XPressReports
 
 		If rep.report_engine_type = modXPressReportsEnums.ReportEngine.GridView Then
 			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Or
-				rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.EXCEL Then
+				rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.EXCEL Or
+				rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.PDF Then
 				Dim sErl As String = ""
 				dt = g_DbAppConn.GetDataTableBySQL(sSQL, Nothing, Nothing, sErl)
 				If dt Is Nothing Then
@@ -1371,6 +1374,8 @@ Public Class XPressReports
 
 				Dim dgv As New Ralvaria.Controls.Printing.DataGridViewPrint.PrintableDataGridView
 				dgv.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.AutoSize
+				dgv.BindingContext = New BindingContext()
+				dgv.DataSource = dt
 				Dim pdoc As New System.Drawing.Printing.PrintDocument
 				PrintingDataGridViewProvider.Create(pdoc, dgv,
 					  rep.print_levels_by_levels, rep.center_in_grid, rep.fit_columns_to_sheet, 200, 200, Nothing,
@@ -2152,6 +2157,9 @@ Public Class XPressReports
 	End Function
 
 	Private Sub ReportChangedCallbackToClients(rep As ReportInformation)
+		For Each kvp As KeyValuePair(Of String, KeyValuePair(Of String, IXPressReportsCallbacks)) In connectedClients
+			kvp.Value.Value.ReportChanged(rep)
+		Next
 	End Sub
 
 	Public Function UpdateScheduledReport(sr As ScheduledReport, ByRef sErr As String) As Boolean Implements IXPressReports.UpdateScheduledReport

@@ -123,7 +123,7 @@ Public Class cDbReports
             Dim trans As DbTransaction = Nothing
             Try
                 g_htXPressReportsCreateStatements.Clear()
-                AddXPressReportsCreateTableStatements(g_htXPressReportsCreateStatements, g_htXPressReportsTableVersions)
+                XPressReports.AddXPressReportsCreateTableStatements(g_htXPressReportsCreateStatements, g_htXPressReportsTableVersions)
 
                 CreateTableIfNecessary("xpr_settings", g_htXPressReportsCreateStatements("xpr_settings"), g_htXPressReportsTableVersions("xpr_settings"), sErr)
 
