@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' New SQLite reports and application databases in a folder of their own, as a test's service would use them.
 ''' </summary>
