@@ -70,8 +70,8 @@ Public Class ImageInformation
         If iCurrentZoomFactor <> 0 Then
             ' / is floating-point division. The result is rounded when it is stored in the
             ' Integer.
-            xZoomed = xLoc / iHeight * iZoomedHeight
-            yZoomed = yLoc / iWidth * iZoomedWidth
+            xZoomed = xLoc / iWidth * iZoomedWidth
+            yZoomed = yLoc / iHeight * iZoomedHeight
         Else
             xZoomed = xLoc
             yZoomed = yLoc
@@ -90,8 +90,8 @@ Public Class ImageInformation
 
     Public Sub ConvertPointToZoomed(ByVal p As PointF, ByRef pZoomed As PointF)
         If iCurrentZoomFactor <> 0 Then
-            pZoomed.X = p.X / iHeight * iZoomedHeight
-            pZoomed.Y = p.Y / iWidth * iZoomedWidth
+            pZoomed.X = p.X / iWidth * iZoomedWidth
+            pZoomed.Y = p.Y / iHeight * iZoomedHeight
         Else
             pZoomed.X = p.X
             pZoomed.Y = p.Y
@@ -101,8 +101,8 @@ Public Class ImageInformation
     Public Function ConvertPointToZoomed(ByVal p As PointF) As PointF
         Dim pZoomed As PointF
         If iCurrentZoomFactor <> 0 Then
-            pZoomed.X = p.X / iHeight * iZoomedHeight
-            pZoomed.Y = p.Y / iWidth * iZoomedWidth
+            pZoomed.X = p.X / iWidth * iZoomedWidth
+            pZoomed.Y = p.Y / iHeight * iZoomedHeight
         Else
             pZoomed.X = p.X
             pZoomed.Y = p.Y
@@ -112,8 +112,8 @@ Public Class ImageInformation
 
     Public Sub ConvertZoomedToPoint(ByVal pZoomed As PointF, ByRef p As PointF)
         If iCurrentZoomFactor <> 0 Then
-            p.X = pZoomed.X * iHeight / iZoomedHeight
-            p.Y = pZoomed.Y * iWidth / iZoomedWidth
+            p.X = pZoomed.X * iWidth / iZoomedWidth
+            p.Y = pZoomed.Y * iHeight / iZoomedHeight
         Else
             p.X = pZoomed.X
             p.Y = pZoomed.Y
@@ -123,8 +123,8 @@ Public Class ImageInformation
     Public Function ConvertZoomedToPoint(ByVal pZoomed As PointF) As PointF
         Dim p As PointF
         If iCurrentZoomFactor <> 0 Then
-            p.X = pZoomed.X * iHeight / iZoomedHeight
-            p.Y = pZoomed.Y * iWidth / iZoomedWidth
+            p.X = pZoomed.X * iWidth / iZoomedWidth
+            p.Y = pZoomed.Y * iHeight / iZoomedHeight
         Else
             p.X = pZoomed.X
             p.Y = pZoomed.Y
