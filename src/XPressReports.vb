@@ -1076,7 +1076,7 @@ Public Class XPressReports
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PRINTER_DIRECT
 					Dim prPrint As New PrintOutPrint
 					prPrint.Print(rptRep.MetaFile)
-					sErr = "No Data Available for Print"
+					If rptRep.MetaFile.Pages.Count = 0 Then sErr = "No Data Available for Print"
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_HTML
 					MsgBox("HTML is not supported")
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PDF
@@ -1175,6 +1175,7 @@ Public Class XPressReports
 		End Get
 		Set(value As Boolean)
 			g_bAllowDefaultReportChanges = value
+			If g_DbReportConn IsNot Nothing Then g_DbReportConn.g_bAllowDefaultReportChanges = value
 		End Set
 	End Property
 
@@ -2691,7 +2692,7 @@ Public Class XPressReports
 			Dim callback As IXPressReportsCallbacks = OperationContext.Current.GetCallbackChannel(Of IXPressReportsCallbacks)()
 			Dim sClientAddress As String = ""
 			Dim e As System.ServiceModel.Channels.RemoteEndpointMessageProperty = OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name)
-			sClientAddress = " " & e.Address
+			sClientAddress = " " & e?.Address
 			Dim ConnInfo As New KeyValuePair(Of String, IXPressReportsCallbacks)(sClientAddress, callback)
 			connectedClients.TryAdd(callback.GetHashCode, ConnInfo)
 			Dim communicationObject As ICommunicationObject = CType(callback, ICommunicationObject)

@@ -11,7 +11,7 @@ Public Class cDbReports
 
     Private m_idbVersion As Integer = 0
 
-    Private g_bAllowDefaultReportChanges As Boolean = False
+    Friend g_bAllowDefaultReportChanges As Boolean = False
     Sub New(sConn As String, sDatabaseType As String, bAllowDefaultReportChanges As Boolean)
         MyBase.New(sConn, sDatabaseType)
         g_bAllowDefaultReportChanges = bAllowDefaultReportChanges
@@ -1015,7 +1015,7 @@ Public Class cDbReports
                 If lsIDs.Count = 0 Then Return lr
                 sqlReportIDSelection = " AND xpr_reports.id IN (" & String.Join(",", lsIDs) & ") "
             End If
-            sql = "SELECT xpr_reports.*, xpr_files.name as reportman_filename FROM xpr_reports "
+            sql = "SELECT xpr_reports.*, xpr_files.name as reportman_filename" & If(bIncludeFileData, ", xpr_files.file_data", "") & " FROM xpr_reports "
             sql &= "LEFT JOIN xpr_report_sections ON xpr_report_sections.id=parent_section_id "
             sql &= "LEFT JOIN xpr_files on xpr_files.id = xpr_reports.file_id and xpr_files.deleted_at IS NULL "
             sql &= "WHERE xpr_report_sections.visible <> 0 " & sqlReportIDSelection & " AND xpr_reports.visible <> 0 AND xpr_reports.deleted_at IS NULL  ORDER by xpr_reports.sort_order ASC "
@@ -1429,6 +1429,8 @@ Public Class cDbReports
             loData.Add(sr.exclude_timeframe_end_date)
             lsFields.Add("apply_holidays")
             loData.Add(sr.apply_holidays)
+            lsFields.Add("send_empty_report")
+            loData.Add(sr.send_empty_report)
             lsFields.Add("updated_at")
             loData.Add(UtcNowForDBInsert())
 
