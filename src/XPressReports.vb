@@ -1076,7 +1076,7 @@ Public Class XPressReports
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PRINTER_DIRECT
 					Dim prPrint As New PrintOutPrint
 					prPrint.Print(rptRep.MetaFile)
-					If rptRep.MetaFile.Pages.Count = 0 Then sErr = "No Data Available for Print"
+					sErr = "No Data Available for Print"
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_HTML
 					MsgBox("HTML is not supported")
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PDF
@@ -2508,10 +2508,10 @@ Public Class XPressReports
 		Try
 			If Not ar Is Nothing Then
 				Using asyncres As ReportGeneratedAsyncResult = CType(ar, ReportGeneratedAsyncResult)
+					asyncres.AsyncWaitHandle.WaitOne()
 					If Not asyncres.Exception Is Nothing Then
 						Throw asyncres.Exception
 					End If
-					asyncres.AsyncWaitHandle.WaitOne()
 					oReport = asyncres.ReportContract
 				End Using
 			Else
@@ -2563,10 +2563,10 @@ Public Class XPressReports
 		Try
 			If Not ar Is Nothing Then
 				Using asyncres As ReportPreviewGeneratedAsyncResult = CType(ar, ReportPreviewGeneratedAsyncResult)
+					asyncres.AsyncWait.WaitOne()
 					If Not asyncres.Exception Is Nothing Then
 						Throw asyncres.Exception
 					End If
-					asyncres.AsyncWait.WaitOne()
 					oReport = asyncres.ReportPreviewContract
 				End Using
 			Else
@@ -2602,10 +2602,10 @@ Public Class XPressReports
 		Try
 			If Not ar Is Nothing Then
 				Using asr As GetDataTableBySQLFromAppDBAsyncResult = CType(ar, GetDataTableBySQLFromAppDBAsyncResult)
+					asr.AsyncWait.WaitOne()
 					If Not asr.Exception Is Nothing Then
 						Throw asr.Exception
 					End If
-					asr.AsyncWait.WaitOne()
 					oReport = asr.GetDataTableBySQLFromAppDBDataContract
 				End Using
 			Else
@@ -2750,7 +2750,9 @@ Public Class XPressReports
 				End Try
 
 				Try
-					_XPRProxyClient.Close()
+					' Mono's duplex client waits out the whole CloseTimeout in Close (its receive loop never signals
+					' the end); there Abort, which still sends the end of the session.
+					If Type.GetType("Mono.Runtime") IsNot Nothing Then _XPRProxyClient.Abort() Else _XPRProxyClient.Close()
 				Catch ex As TimeoutException
 					Console.WriteLine(ex.Message)
 					_XPRProxyClient.Abort()

@@ -154,10 +154,10 @@ Public Class ScheduledReport
                     dtStart = Now - dStartSpan
                     dtEnd = Now - dEndSpan
                 Else
-                    ' Without relative time the span is taken back from today's midnight, and only
-                    ' the date of that result is kept.
-                    dtStart = New Date(Now.Year, Now.Month, Now.Day, 0, 0, 0).AddSeconds(-dStartSpan.TotalSeconds)
-                    dtEnd = New Date(Now.Year, Now.Month, Now.Day, 0, 0, 0).AddSeconds(-dEndSpan.TotalSeconds)
+                    ' Without relative time the whole days between the saved dates are taken back
+                    ' from today.
+                    dtStart = Now.Date.AddDays(-(timespan_custom_relative_now.Date - timespan_custom_relative_start.Date).Days)
+                    dtEnd = Now.Date.AddDays(-(timespan_custom_relative_now.Date - timespan_custom_relative_end.Date).Days)
 
                     ' The time of day is then replaced by the saved start or end time, so the run
                     ' moves by whole days but keeps the clock times the user picked.
