@@ -2159,7 +2159,13 @@ Public Class XPressReports
 
 	Private Sub ReportChangedCallbackToClients(rep As ReportInformation)
 		For Each kvp As KeyValuePair(Of String, KeyValuePair(Of String, IXPressReportsCallbacks)) In connectedClients
-			kvp.Value.Value.ReportChanged(rep)
+			Try
+				kvp.Value.Value.ReportChanged(rep)
+			Catch ex As Exception
+				' A client that has gone is dropped. (Under Mono each call brings its own callback object, so
+				' UnsubscribeClient and the Closed/Faulted handlers never find the one SubscribeClient stored.)
+				CloseThisChannelCallbacks(kvp.Value.Value)
+			End Try
 		Next
 	End Sub
 

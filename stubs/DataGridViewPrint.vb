@@ -25,14 +25,13 @@ Namespace Ralvaria.Controls.Printing.DataGridViewPrint
     End Class
 
     ''' <summary>
-    ''' A DataGridView that can be bound and printed without being shown: it has its own
-    ''' BindingContext, so setting DataSource fills its rows.
+    ''' A DataGridView that can be printed without being shown (the caller gives it a
+    ''' BindingContext, so that setting DataSource fills its rows).
     ''' </summary>
     Public Class PrintableDataGridView
         Inherits DataGridView
         Public Sub New()
             MyBase.New()
-            Me.BindingContext = New BindingContext()
             Me.AllowUserToAddRows = False
         End Sub
     End Class
@@ -109,6 +108,10 @@ Namespace Ralvaria.Controls.Printing.DataGridViewPrint
         End Sub
 
         Private Sub OnPrintPage(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+            ' Mono clips a DrawString layout rectangle without the page scale (the text vanishes) unless
+            ' the page unit is the printer's own, points: draw in points scaled back to 1/100 inch.
+            e.Graphics.PageUnit = GraphicsUnit.Point
+            e.Graphics.ScaleTransform(0.72F, 0.72F)
             If m_lPages Is Nothing Then
                 BuildLayout(e.Graphics, e.MarginBounds)
             End If

@@ -147,7 +147,7 @@ Namespace Ralvaria.Utilities
                 conn = OpenConnection(conn)
                 Using da As DbDataAdapter = NewDbDataAdapter(sSQL, conn, trans)
                     AddParameters(da.SelectCommand, lstParams)
-                    Dim dt As New DataTable
+                    Dim dt As New DataTable("Table") ' a named table, as WCF needs to send it
                     da.Fill(dt)
                     da.SelectCommand.Dispose()
                     Return dt
