@@ -62,6 +62,7 @@ Public Class XPressReports
 	Protected Shared Function BuildBinding(bUseWindowsAuth As Boolean) As Global.System.ServiceModel.NetTcpBinding
 		Dim ntbTCP As New NetTcpBinding
 		ntbTCP.MaxReceivedMessageSize = Integer.MaxValue 'Send Larger Data Sets To Client in Multiple Calls
+		ntbTCP.ReaderQuotas = Global.System.Xml.XmlDictionaryReaderQuotas.Max
 		System.Net.ServicePointManager.DefaultConnectionLimit = 200
 		ntbTCP.OpenTimeout = New TimeSpan(0, 0, 10)
 		ntbTCP.CloseTimeout = New TimeSpan(0, 10, 0)

@@ -53,6 +53,19 @@ Public Class ServiceHostTests
         Return New XPressReports.XPressReports("localhost", iPort, "tester", "", "tests", False, "XPressReportsService", Nothing, bUseWindowsAuth:=True)
     End Function
 
+    ''' <summary>Runs the test with a client of a started host, then closes the client's channel.</summary>
+    Private Shared Sub WithClient(test As Action(Of XPressReports.XPressReports))
+        WithHost(
+            Sub(iPort)
+                Dim client As XPressReports.XPressReports = NewClient(iPort)
+                Try
+                    test(client)
+                Finally
+                    client.CloseChannel()
+                End Try
+            End Sub)
+    End Sub
+
     Private Shared Function SaveReport(client As XPressReports.XPressReports, sName As String) As Integer
         Dim sErr As String = ""
         Dim iID As Integer = -1
@@ -63,32 +76,27 @@ Public Class ServiceHostTests
 
     <Fact>
     Public Sub ClientSavesListsLoadsUpdatesAndQueriesThroughTheHost()
-        WithHost(
-            Sub(iPort)
-                Dim client As XPressReports.XPressReports = NewClient(iPort)
-                Try
-                    Dim sErr As String = ""
-                    Dim iID As Integer = SaveReport(client, "Over the wire")
-                    Assert.Contains(client.GetReportsList(sErr), Function(i) i.ID = iID AndAlso i.Text = "Over the wire")
-                    Assert.Equal("SELECT 1", client.LoadReport(iID, sErr).sql_query)
+        WithClient(
+            Sub(client)
+                Dim sErr As String = ""
+                Dim iID As Integer = SaveReport(client, "Over the wire")
+                Assert.Contains(client.GetReportsList(sErr), Function(i) i.ID = iID AndAlso i.Text = "Over the wire")
+                Assert.Equal("SELECT 1", client.LoadReport(iID, sErr).sql_query)
 
-                    Assert.True(client.UpdateReport(New List(Of String) From {"name"}, New List(Of Object) From {"Renamed"}, iID, sErr, New List(Of ItemWithID)), sErr)
-                    Assert.Equal("Renamed", client.LoadReport(iID, sErr).name)
+                Assert.True(client.UpdateReport(New List(Of String) From {"name"}, New List(Of Object) From {"Renamed"}, iID, sErr, New List(Of ItemWithID)), sErr)
+                Assert.Equal("Renamed", client.LoadReport(iID, sErr).name)
 
-                    ' Inherited IcDb members reach the server's reports database, ByRef values come back.
-                    Dim iRows As Integer = 0, iSection As Integer = -1
-                    Assert.True(client.InsertRecord(New List(Of String) From {"name"}, New List(Of Object) From {"Remote"}, "xpr_report_sections", iRows, Nothing, Nothing, sErr, True, iSection), sErr)
-                    Assert.Equal(1, iRows)
-                    Dim dt As DataTable = client.GetDataTableBySQL("SELECT r.name, s.name AS section FROM xpr_reports r, xpr_report_sections s WHERE r.id = " & iID & " AND s.id = " & iSection, Nothing, Nothing, sErr)
-                    Assert.True(dt IsNot Nothing, sErr)
-                    Assert.Equal({"Renamed", "Remote"}, {CStr(dt.Rows(0)("name")), CStr(dt.Rows(0)("section"))})
+                ' Inherited IcDb members reach the server's reports database, ByRef values come back.
+                Dim iRows As Integer = 0, iSection As Integer = -1
+                Assert.True(client.InsertRecord(New List(Of String) From {"name"}, New List(Of Object) From {"Remote"}, "xpr_report_sections", iRows, Nothing, Nothing, sErr, True, iSection), sErr)
+                Assert.Equal(1, iRows)
+                Dim dt As DataTable = client.GetDataTableBySQL("SELECT r.name, s.name AS section FROM xpr_reports r, xpr_report_sections s WHERE r.id = " & iID & " AND s.id = " & iSection, Nothing, Nothing, sErr)
+                Assert.True(dt IsNot Nothing, sErr)
+                Assert.Equal({"Renamed", "Remote"}, {CStr(dt.Rows(0)("name")), CStr(dt.Rows(0)("section"))})
 
-                    sErr = ""
-                    Assert.Null(client.GetDataTableBySQL("SELECT * FROM no_such_table", Nothing, Nothing, sErr))
-                    Assert.Contains("no_such_table", sErr)
-                Finally
-                    client.CloseChannel()
-                End Try
+                sErr = ""
+                Assert.Null(client.GetDataTableBySQL("SELECT * FROM no_such_table", Nothing, Nothing, sErr))
+                Assert.Contains("no_such_table", sErr)
             End Sub)
     End Sub
 
@@ -119,6 +127,20 @@ Public Class ServiceHostTests
                 Finally
                     client.CloseChannel()
                 End Try
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClientSavesAndLoadsATemplateLargerThanTheDefaultReaderQuotas()
+        WithClient(
+            Sub(client)
+                Dim sErr As String = ""
+                Dim sTemplate As String = "<Report>" & New String("x"c, 20000) & "</Report>"
+                Dim iFile As Integer = -1
+                Assert.True(client.SaveNewOrClonedFile(New List(Of String) From {"name", "file_data"}, New List(Of Object) From {"big.rep", sTemplate}, sErr, iFile), sErr)
+                Assert.Equal(sTemplate, client.LoadFile(iFile, sErr)("file_data"))
+                ' The client stays in step: the next call gets its own answer.
+                Assert.Equal({"big.rep"}, client.GetFileList(sErr).Select(Function(i) i.Text))
             End Sub)
     End Sub
 
