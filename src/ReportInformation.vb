@@ -312,7 +312,7 @@ Public Class ReportInformation
     xprRV.is_start_time = Me.is_start_time
     xprRV.timespan_type = modXPressReportsEnums.DATE_RANGES.CURRENT_WEEK
 
-    Dim liSortingOptions As List(Of KeyValuePair(Of String, String)) = BuildSortingOptionsList(sorting_options)
+    Dim liSortingOptions As List(Of KeyValuePair(Of String, String)) = BuildSortingOptionsList(If(sorting_options, ""))
     xprRV.sorting_value = ""
     If liSortingOptions IsNot Nothing AndAlso liSortingOptions.Count > 0 Then
       xprRV.sorting_value = liSortingOptions(0).Value
@@ -324,7 +324,6 @@ Public Class ReportInformation
       xprRV.lstFilterDatas.Add(New XPRReportFilterValue(filter.default_value, filter))
     Next
 
-    xprRV.sorting_value = ""
     Return xprRV
   End Function
 

@@ -97,6 +97,8 @@ Public Class cDbReports
             Next
 
             trans.Commit()
+            trans.Dispose()
+            conn.Dispose()
             bRet = True
         Catch ex As Exception
             bRet = False
@@ -318,7 +320,7 @@ Public Class cDbReports
 
             If Not bfound Then
                 Dim sSQL As String = "UPDATE " & sTable & " SET deleted_at=NOW() WHERE id=" & NullToInteger(drLocalRow("id"), -1)
-                bRet = ExecuteNonQuery(sSQL, sErr, localConn, localConnTrans) > 0
+                bRet = bRet AndAlso ExecuteNonQuery(sSQL, sErr, localConn, localConnTrans) > 0
             End If
         Next
 
@@ -724,7 +726,7 @@ Public Class cDbReports
         lsFields.Add("updated_at")
         loData.Add(UtcNowForDBInsert())
 
-        Return UpdateRecord(lsFields, loData, "xpr_filters", m_sConnString, " WHERE id=" & fil.id, , , , sErr, True) <> 0
+        Return UpdateRecord(lsFields, loData, "xpr_filters", m_sConnString, " WHERE id=" & fil.id, , , , sErr, True) > 0
     End Function
 
     Public Function LoadFilter(iID As Integer, Optional ByRef sErr As String = "") As XPRFilter Implements IcDbReports.LoadFilter
@@ -1027,6 +1029,7 @@ Public Class cDbReports
                 Next
             End If
         Catch ex As Exception
+            sErr = ex.Message
         Finally
             If Not sConn Is Nothing Then
                 If sConn.State = ConnectionState.Open Then
@@ -1108,8 +1111,9 @@ Public Class cDbReports
                 sErr = "Failed to insert xpr_report. " & sErr
             End If
 
-            If Not trans Is Nothing Then trans.Commit()
+            If Not trans Is Nothing Then If bRet Then trans.Commit() Else trans.Rollback()
         Catch ex As Exception
+            bRet = False
             If Not trans Is Nothing Then trans.Rollback()
             sErr = "Unhandled Exception: " & ex.Message
         Finally
@@ -1185,7 +1189,7 @@ Public Class cDbReports
             loData.Add(UtcNowForDBInsert())
 
             If iFilterID > 0 Then
-                bRet = UpdateRecord(lsNames, loData, "xpr_reports_filters", conn.ConnectionString, " WHERE id=" & iFilterID, , conn, trans, sErr, False) <> 0
+                bRet = UpdateRecord(lsNames, loData, "xpr_reports_filters", conn.ConnectionString, " WHERE id=" & iFilterID, , conn, trans, sErr, False) > 0
             Else
                 lsNames.Add("created_at")
                 loData.Add(UtcNowForDBInsert())
@@ -1201,11 +1205,10 @@ Public Class cDbReports
         'Set all the ones not in this list to deleted
         If bRet Then
             lsParentIDs = lsParentIDs.TrimEnd(","c)
-            If Not String.IsNullOrEmpty(lsParentIDs) Then 'IF lsParentIDs is empty, Remove EVERYTHING from this filter
-                bRet = ExecuteNonQuery("UPDATE xpr_reports_filters set deleted_at=NOW(),updated_at=NOW() where deleted_at IS NULL and report_id=" &
-                          report_id & " and ID NOT IN(" & lsParentIDs & ")", sErr, conn, trans) >= 0
-                If Not bRet Then sErr = "Failed to Update xpr_reports_filters. " & sErr
-            End If
+            If String.IsNullOrEmpty(lsParentIDs) Then lsParentIDs = "-1" 'IF lsParentIDs is empty, Remove EVERYTHING from this filter
+            bRet = ExecuteNonQuery("UPDATE xpr_reports_filters set deleted_at=NOW(),updated_at=NOW() where deleted_at IS NULL and report_id=" &
+                      report_id & " and ID NOT IN(" & lsParentIDs & ")", sErr, conn, trans) >= 0
+            If Not bRet Then sErr = "Failed to Update xpr_reports_filters. " & sErr
         End If
 
         Return bRet
@@ -1227,9 +1230,9 @@ Public Class cDbReports
                 bRet = SaveReportFilters(iRowId, lwiFilters, conn, trans, sErr)
             End If
 
-            If Not trans Is Nothing Then trans.Commit()
+            If Not trans Is Nothing Then If bRet Then trans.Commit() Else trans.Rollback()
         Catch ex As Exception
-
+            bRet = False
             If Not trans Is Nothing Then trans.Rollback()
             sErr = "Unhandled Exception: " & ex.Message
         End Try
@@ -1448,8 +1451,9 @@ Public Class cDbReports
                 bRet = UpdateScheduledReportFilters(sr, conn, trans, sErr)
             End If
 
-            If Not trans Is Nothing Then trans.Commit()
+            If Not trans Is Nothing Then If bRet Then trans.Commit() Else trans.Rollback()
         Catch ex As Exception
+            bRet = False
             If Not trans Is Nothing Then trans.Rollback()
             sErr = "Unhandled Exception: " & ex.Message
         End Try
@@ -1532,8 +1536,9 @@ Public Class cDbReports
                 bRet = UpdateScheduledReportFilters(sr, conn, trans, sErr)
             End If
 
-            If Not trans Is Nothing Then trans.Commit()
+            If Not trans Is Nothing Then If bRet Then trans.Commit() Else trans.Rollback()
         Catch ex As Exception
+            bRet = False
             If Not trans Is Nothing Then trans.Rollback()
             sErr = "Unhandled Exception: " & ex.Message
         End Try
@@ -1609,11 +1614,10 @@ Public Class cDbReports
         'Set all the ones not in this list to deleted
         If bRet Then
             lsParentIDs = lsParentIDs.TrimEnd(","c)
-            If Not String.IsNullOrEmpty(lsParentIDs) Then
-                'IF lsParentIDs is empty, Remove EVERYTHING from this filter
-                bRet = ExecuteNonQuery("UPDATE xpr_scheduled_reports_filters set deleted_at=NOW(),updated_at=NOW() where deleted_at IS NULL and scheduled_report_id=" &
-                                                   sr.id & " and ID NOT IN(" & lsParentIDs & ")", sErr, conn, trans) >= 0
-            End If
+            'IF lsParentIDs is empty, Remove EVERYTHING from this filter
+            If String.IsNullOrEmpty(lsParentIDs) Then lsParentIDs = "-1"
+            bRet = ExecuteNonQuery("UPDATE xpr_scheduled_reports_filters set deleted_at=NOW(),updated_at=NOW() where deleted_at IS NULL and scheduled_report_id=" &
+                                               sr.id & " and ID NOT IN(" & lsParentIDs & ")", sErr, conn, trans) >= 0
         End If
         Return bRet
     End Function
@@ -1666,7 +1670,7 @@ Public Class cDbReports
         Catch ex As Exception
             bResult = False
             DatabaseLogger.AddToDatabaseLog("Error creating database tables: " & sErr, LOG_TYPE.DB_ERROR, LOG_SOURCE.DATABASE)
-
+        Finally
             If Not trans Is Nothing Then
                 trans.Dispose()
                 trans = Nothing
@@ -1739,6 +1743,7 @@ Public Class cDbReports
             For Each tn As TreeNode In tnc
                 Dim iID As Integer = -1
                 If Integer.TryParse(tn.Name, iID) AndAlso iID > 0 AndAlso Not UpdateSectionOrder(iID, iLocalCounter, sErr, conn, trans) Then
+                    bRet = False
                     Exit For
                 End If
                 iLocalCounter += 1
@@ -1894,7 +1899,7 @@ Public Class cDbReports
                         values &= NullToInteger(dr("is_default"), -1) & ", "
                         values &= NullToInteger(dr("version"), -1) & ", "
                         values &= """" & NullToString(dr("name"), "") & """, "
-                        values &= "'" & NullToString(dr("file_data"), "") & "', "
+                        values &= "'" & NullToString(dr("file_data"), "").Replace("'", "''") & "', "
 
                         values &= "strftime('%Y-%m-%d %H:%M:%f', 'now'), "
                         values &= "strftime('%Y-%m-%d %H:%M:%f', 'now') "
@@ -1916,7 +1921,7 @@ Public Class cDbReports
                 If bIsExportEverything Then
                     writer.WriteLine("DELETE FROM xpr_report_sections;")
                 End If
-                drs = GetDataTableBySQL("SELECT name, sort_order,is_default,version   FROM xpr_report_sections WHERE deleted_at IS NULL " & sFileInListString, conn, , sErr)
+                drs = GetDataTableBySQL("SELECT name, sort_order,is_default,version   FROM xpr_report_sections WHERE deleted_at IS NULL " & If(sReports <> "", " AND id IN (SELECT parent_section_id FROM xpr_reports WHERE " & sReports & ")", ""), conn, , sErr)
 
                 If drs IsNot Nothing AndAlso drs.Rows.Count > 0 Then
                     Dim values As String = ""
@@ -1935,7 +1940,7 @@ Public Class cDbReports
                         writer.WriteLine(sSQL)
                         values = ""
                     Next
-                    sResult = drs.Rows.Count & " Report Files Exported" & vbCrLf
+                    sResult &= drs.Rows.Count & " Report Sections Exported" & vbCrLf
                 End If
 
                 If bIsExportEverything Then
@@ -1961,7 +1966,7 @@ Public Class cDbReports
                         values &= "'" & NullToInteger(dr("center_in_grid"), -1).ToString() & "', "
                         values &= "'" & NullToInteger(dr("print_levels_by_levels"), -1).ToString() & "', "
                         values &= "'" & NullToInteger(dr("fit_columns_to_sheet"), -1).ToString() & "', "
-                        values &= "(SELECT id FROM xpr_files WHERE name = '" & NullToString(dr("xf_filename"), "") & "' LIMIT 1), "
+                        values &= "(SELECT id FROM xpr_files WHERE name = '" & NullToString(dr("xf_filename"), "").Replace("'", "''") & "' LIMIT 1), "
                         values &= """" & NullToString(dr("sql_query"), "") & """, "
                         values &= """" & NullToString(dr("sql_query_2"), "") & """, "
                         values &= """" & NullToString(dr("sql_query_3"), "") & """, "
@@ -1976,7 +1981,7 @@ Public Class cDbReports
                         values &= "'" & NullToInteger(dr("is_end_date"), -1).ToString() & "', "
                         values &= "'" & NullToInteger(dr("is_start_time"), -1).ToString() & "', "
                         values &= "'" & NullToInteger(dr("is_end_time"), -1).ToString() & "', "
-                        values &= "(SELECT id FROM xpr_report_sections WHERE name = '" & NullToString(dr("section_name"), "") & "' LIMIT 1), "
+                        values &= "(SELECT id FROM xpr_report_sections WHERE name = '" & NullToString(dr("section_name"), "").Replace("'", "''") & "' LIMIT 1), "
 
                         values &= "strftime('%Y-%m-%d %H:%M:%f', 'now'), "
                         values &= "strftime('%Y-%m-%d %H:%M:%f', 'now') "
@@ -2054,8 +2059,8 @@ Public Class cDbReports
                             sValues &= NullToInteger(dr("version"), -1) & ", "
 
                             'Get Report PK
-                            sValues &= "(SELECT id FROM xpr_reports WHERE name = '" & NullToString(dr("report_name"), "") & "' ORDER BY id desc), "
-                            sValues &= "(SELECT id FROM xpr_filters WHERE name = '" & NullToString(dr("filter_name"), "") & "'), "
+                            sValues &= "(SELECT id FROM xpr_reports WHERE name = '" & NullToString(dr("report_name"), "").Replace("'", "''") & "' ORDER BY id desc), "
+                            sValues &= "(SELECT id FROM xpr_filters WHERE name = '" & NullToString(dr("filter_name"), "").Replace("'", "''") & "'), "
                             sValues &= "'" & NullToString(dr("default_value"), "") & "', "
                             sValues &= NullToInteger(dr("filter_index"), -1).ToString() & ", "
 

@@ -194,13 +194,13 @@ Public Class ScheduledReport
         Me.exclude_timeframe_end_date = Now
         Me.apply_holidays = False
         ' The save moment is the base that later runs measure their relative spans from.
-        Me.timespan_custom_relative_now = UtcNowForDBInsert()
+        Me.timespan_custom_relative_now = Now
 
         If rv IsNot Nothing Then
             Me.timespan_type = rv.timespan_type
             ' Ranges built from entered values are always stored as relative dates.
             Me.timespan_custom_is_relative_date = True
-            Me.timespan_custom_relative_now = UtcNowForDBInsert()
+            Me.timespan_custom_relative_now = Now
             ' Joins the date from one field with the time of day from the other, because the two
             ' are entered separately.
             Me.timespan_custom_relative_start = rv.start_date + rv.start_time.TimeOfDay

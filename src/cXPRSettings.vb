@@ -262,6 +262,7 @@ Imports Ralvaria.Utilities.modGeneral
             If Not SaveSettingToDB("smtp_security_protocol", m_iSMTPSecurityProtocol, sErr, conn, trans) Then Exit Sub
 
         Catch ex As Exception
+            Throw New Exception(If(sConnErr <> "", sConnErr, ex.Message), ex)
         Finally
             ' The transaction is committed whenever one was begun, so writes made before an early
             ' exit or an exception stay saved.

@@ -114,4 +114,51 @@ Public Class DefaultReportsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ASelectionExportsItsOwnSectionAndQuotedTextThatImports()
+        Using src As New TestDatabases(), dst As New TestDatabases()
+            Dim xpr As XPR.XPressReports = src.NewService()
+            Dim sErr As String = ""
+            Dim iMine, iOther As Integer
+            Assert.True(xpr.AddSection("Mine", 1, iMine, sErr), sErr)
+            Assert.True(xpr.AddSection("Other", 2, iOther, sErr), sErr)
+            Dim iFile As Integer = ReportsDbTests.NewFile(xpr, "o'neil.rep", "<Report><Title>O'Neil's</Title></Report>")
+            Dim iRep As Integer = ReportsDbTests.SaveReport(xpr, "Bob's list", iMine, iFile, ReportsDbTests.Items(ReportsDbTests.NewFilter(xpr, "Bob's area")))
+            ReportsDbTests.SaveReport(xpr, "Theirs", iOther, -1, ReportsDbTests.Items())
+            Dim sReports As String = Path.Combine(src.Folder, "export.sql"), sFiles As String = Path.Combine(src.Folder, "export_files.sql")
+            xpr.SQLExport(New List(Of Integer) From {iRep}, True, sReports, sFiles, sErr)
+
+            ' The scripts run on another reports database.
+            Dim xprDst As XPR.XPressReports = dst.NewService()
+            Assert.True(xprDst.ExecuteNonQuery(File.ReadAllText(sFiles), sErr) >= 0, sErr)
+            Assert.True(xprDst.ExecuteNonQuery(File.ReadAllText(sReports), sErr) >= 0, sErr)
+            Dim rep As XPR.ReportInformation = xprDst.LoadReportByName("Bob's list", sErr)
+            Assert.Equal({"Mine"}, xprDst.GetListOfSections(sErr).Select(Function(i) i.Text))
+            Assert.Equal("Mine", xprDst.LoadSection(rep.parent_section_id, sErr).name)
+            Assert.Equal({"Bob's area"}, rep.liFilters.Select(Function(f) f.filter.name))
+            Assert.Equal("<Report><Title>O'Neil's</Title></Report>", rep.file_data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFailedDefaultInsertLeavesTheLocalDefaultsAsTheyWere()
+        Using src As New TestDatabases(), dst As New TestDatabases()
+            Dim sErr As String = ""
+            Dim iSection As Integer
+            Dim sReports As String = Path.Combine(src.Folder, "defaults.sql"), sFiles As String = Path.Combine(src.Folder, "default_files.sql")
+            Dim xpr As XPR.XPressReports = src.NewService()
+            Assert.True(xpr.AddSection("New", 1, iSection, sErr), sErr)
+            xpr.ExecuteNonQuery("UPDATE xpr_report_sections SET is_default = 1, version = 1", sErr)
+            xpr.SQLExport(Nothing, True, sReports, sFiles, sErr)
+
+            ' A default section of its own, in a table that takes no new rows (it lacks a column).
+            Dim xprDst As XPR.XPressReports = dst.NewService()
+            Assert.True(xprDst.AddSection("Old", 1, iSection, sErr), sErr)
+            xprDst.ExecuteNonQuery("UPDATE xpr_report_sections SET is_default = 1, version = 1", sErr)
+            Assert.True(xprDst.ExecuteNonQuery("ALTER TABLE xpr_report_sections DROP COLUMN application_id", sErr) >= 0, sErr)
+            Assert.False(New XPR.cDbReports(dst.ReportsConnString, TestDatabases.SQLITE, False).CreateAndUpdateOrRemoveDefaultReports(sReports, sFiles, sErr))
+            Assert.Equal("Old", Scalar(xprDst, "SELECT name FROM xpr_report_sections WHERE deleted_at IS NULL"))
+        End Using
+    End Sub
+
 End Class

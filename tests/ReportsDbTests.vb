@@ -113,6 +113,15 @@ Public Class ReportsDbTests
             Dim htOrder As New Hashtable From {{0, iC}, {1, iA}}
             Assert.True(xpr.UpdateIndicies(htOrder, iRep, sErr), sErr)
             Assert.Equal({iC, iA}, xpr.LoadReport(iRep, sErr).liFilters.Select(Function(f) f.filter_id))
+            ' and leaves no connection open: no open file of this process is the reports database.
+            Dim psi As New Diagnostics.ProcessStartInfo("find", "/proc/" & Diagnostics.Process.GetCurrentProcess().Id & "/fd -lname " & Path.Combine(dbs.Folder, "reports.db3")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            Using p As Diagnostics.Process = Diagnostics.Process.Start(psi)
+                Assert.Equal("", p.StandardOutput.ReadToEnd())
+            End Using
+
+            ' An empty list drops every link.
+            Assert.True(xpr.UpdateReport(New List(Of String) From {"title"}, New List(Of Object) From {"None"}, iRep, sErr, Items()), sErr)
+            Assert.Empty(xpr.LoadReport(iRep, sErr).liFilters)
         End Using
     End Sub
 
@@ -274,6 +283,9 @@ Public Class ReportsDbTests
             srLoaded = xpr.LoadScheduledReport(iSR, sErr)
             Assert.Equal("Weekly", srLoaded.name)
             Assert.Equal({"B:9"}, srLoaded.liScheduledReportFilters.Select(Function(f) f.filter.filter.name & ":" & f.value))
+            srLoaded.liScheduledReportFilters.Clear()
+            Assert.True(xpr.UpdateScheduledReport(srLoaded, sErr), sErr)
+            Assert.Empty(xpr.LoadScheduledReport(iSR, sErr).liScheduledReportFilters)
 
             Assert.True(xpr.UpdateScheduledReportErrorTimes(iSR, False, "no rows"))
             Assert.True(xpr.UpdateScheduledReportErrorTimes(iSR, True, ""))
@@ -344,6 +356,59 @@ Public Class ReportsDbTests
             Assert.Equal("second", New XPR.cXPRSettings(db).SmtpServer)
             Assert.False(New XPR.cXPRSettings(db).SwitchOnSuccessfulQuery)
             Assert.Equal(1, db.GetDataTableBySQL("SELECT id FROM xpr_settings WHERE name = 'smtp_server'").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DefaultValuesTakeTheFirstSortingOption()
+        Dim rep As New XPR.ReportInformation(CType(Nothing, XPR.IcDbReports))
+        Assert.Equal("", rep.BuildDefaultReportValues().sorting_value)
+        rep.sorting_options = "Name|name asc" & Chr(13) & "Date|date desc"
+        Assert.Equal("name asc", rep.BuildDefaultReportValues().sorting_value)
+    End Sub
+
+    <Fact>
+    Public Sub FailedWritesAreReportedAndLeaveNoPartialChanges()
+        Using dbs As New TestDatabases()
+            Dim xpr As XPR.XPressReports = dbs.NewService()
+            Dim sErr As String = ""
+            Dim iA As Integer = NewFilter(xpr, "A")
+            Dim iRep As Integer = SaveReport(xpr, "R", -1, -1, Items(iA))
+            ' Without a filter list the filters cannot be saved, and the row change goes back with them.
+            Assert.False(xpr.UpdateReport(New List(Of String) From {"title"}, New List(Of Object) From {"Changed"}, iRep, sErr, Nothing))
+            Assert.Equal("R title", xpr.LoadReport(iRep, sErr).title)
+            Assert.False(xpr.CreateScheduledReport(New XPR.ScheduledReport(xpr) With {.report_id = iRep, .liScheduledReportFilters = Nothing}, sErr, -1))
+            Assert.Empty(xpr.GetScheduledReportsList(sErr))
+
+            ' A section that is not there stops the ordering, and the sections before it keep theirs.
+            Dim iX As Integer
+            Assert.True(xpr.AddSection("X", 5, iX, sErr), sErr)
+            Using tv As New System.Windows.Forms.TreeView()
+                tv.Nodes.Add(iX.ToString(), "X")
+                tv.Nodes.Add((iX + 100).ToString(), "Gone")
+                Assert.False(xpr.UpdateAllSectionOrders(tv.Nodes, sErr))
+            End Using
+            Assert.Equal(5, xpr.LoadSection(iX, sErr).sort_order)
+
+            ' Tables that refuse the writes: xpr_filters without a column, no xpr_reports_filters.
+            Dim fil As XPR.XPRFilter = xpr.LoadFilter(iA, sErr)
+            Assert.True(xpr.ExecuteNonQuery("ALTER TABLE xpr_filters DROP COLUMN data_type", sErr) >= 0, sErr)
+            Assert.False(xpr.UpdateFilter(fil, sErr))
+            Assert.True(xpr.ExecuteNonQuery("DROP TABLE xpr_reports_filters", sErr) >= 0, sErr)
+            Assert.False(CBool(xpr.SaveNewOrClonedReport(New List(Of String) From {"name"}, New List(Of Object) From {"New"}, sErr, -1, Items(iA))))
+            Assert.Equal({"R"}, xpr.GetReportsList(sErr).Select(Function(i) i.Text))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WritesToAReportsDatabaseThatCannotBeOpenedFail()
+        Using dbs As New TestDatabases()
+            Dim db As New XPR.cDbReports("Data Source=" & Path.Combine(dbs.Folder, "missing", "reports.db3"), TestDatabases.SQLITE, False)
+            Dim sErr As String = ""
+            Assert.False(db.UpdateReport(New List(Of String) From {"title"}, New List(Of Object) From {"T"}, 1, sErr, Items()))
+            Assert.False(db.CreateScheduledReport(New XPR.ScheduledReport(db), sErr, -1))
+            Assert.False(db.UpdateScheduledReport(New XPR.ScheduledReport(db) With {.id = 1}, sErr))
+            Assert.ThrowsAny(Of Exception)(Sub() Call New XPR.cXPRSettings(db).SaveAllSettings())
         End Using
     End Sub
 

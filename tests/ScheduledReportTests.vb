@@ -324,4 +324,28 @@ Public Class ScheduledReportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ARangeSavedFromEnteredValuesRunsInTheServersLocalTime()
+        Dim sTZ As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo") ' a server nine hours ahead of UTC
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Using dbs As New TestDatabases()
+                Dim xpr As XPressReports.XPressReports = dbs.NewService()
+                Dim sOut As String = Folder(dbs, "out")
+                Dim rep As ReportInformation = NewReport(xpr, "Dates", DATES_SQL, ReportEngine.GridView, OUTPUTMODES.CSV)
+                Dim rv As New XPRReportValues With {.timespan_type = DATE_RANGES.CUSTOM_RANGE, .start_date = Today.AddDays(-7), .start_time = Today.AddHours(8),
+                    .end_date = Today.AddDays(-1), .end_time = Today.AddHours(18)}
+                Dim sr As New ScheduledReport("Entered", rep, rv, ReportAlertTypes.ALERT_FILE, xpr) With {.report_alert_data = sOut, .timespan_custom_is_relative_time = True}
+                Dim adRun() As Date = RunDates(xpr, sr, sOut, True)
+                Assert.InRange(adRun(0), Today.AddDays(-7).AddHours(8), Today.AddDays(-7).AddHours(8).AddMinutes(1))
+                Assert.InRange(adRun(1), Today.AddDays(-1).AddHours(18), Today.AddDays(-1).AddHours(18).AddMinutes(1))
+                xpr.ShutdownXPressReports()
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sTZ)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
 End Class
