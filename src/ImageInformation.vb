@@ -61,6 +61,7 @@ Public Class ImageInformation
     ''' </summary>
     Public Sub ZoomImage(ByVal iZoomFactor As Integer)
         SetImageZoom(imgImageZoomed, imgImageImageOriginal, iZoomFactor)
+        If imgImageZoomed Is Nothing Then Exit Sub ' no zoomed image could be made: the zoom stays as it was
         iZoomedWidth = imgImageZoomed.Width
         iZoomedHeight = imgImageZoomed.Height
         iCurrentZoomFactor = iZoomFactor

@@ -983,6 +983,8 @@ Public Class XPressReports
 					g_Settings.SmtpSecurityProtocol = NullToInteger(iSMTPSecurityProtocol, -1)
 					g_Settings.SaveAllSettings()
 				Catch ex As Exception
+					g_Settings.WaitToUpdateDB = False
+					Throw New FaultException(ex.Message)
 				End Try
 			End If
 		End If
@@ -1077,7 +1079,9 @@ Public Class XPressReports
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PRINTER_DIRECT
 					Dim prPrint As New PrintOutPrint
 					prPrint.Print(rptRep.MetaFile)
-					sErr = "No Data Available for Print"
+					If rptRep.MetaFile.Pages.Count = 0 Then
+						sErr = "No Data Available for Print"
+					End If
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_HTML
 					MsgBox("HTML is not supported")
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PDF
@@ -1102,7 +1106,7 @@ Public Class XPressReports
 						Next
 					End If
 					Dim prNet As New PrintOutNet
-					System.Drawing.Graphics.FromImage(bmpPreview)
+					System.Drawing.Graphics.FromImage(bmpPreview).Dispose()
 					prNet.Output = bmpPreview
 					prNet.Print(rptRep.MetaFile)
 					Try
@@ -1287,8 +1291,6 @@ Public Class XPressReports
 			End If
 		End If
 
-		Dim sTempOutput As String = IO.Path.GetTempFileName
-
 		sErr = ""
 		Dim eOutputType As modXPressReportsEnums.REPORT_OUTPUT_FORMAT = modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_REPORTMAN_PREVIEW
 		Dim sSQL As String = ""
@@ -1346,6 +1348,8 @@ Public Class XPressReports
 			End If
 		End If
 
+		Dim sTempOutput As String = IO.Path.GetTempFileName
+		Dim sTempCreated As String = sTempOutput
 		If rep.report_engine_type = modXPressReportsEnums.ReportEngine.GridView Then
 			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Then
 				Dim sb As New StringBuilder
@@ -1383,9 +1387,13 @@ Public Class XPressReports
 					  rep.print_levels_by_levels, rep.center_in_grid, rep.fit_columns_to_sheet, 200, 200, Nothing,
 					  New HeaderPrintBlock(rep.title, ""), New FooterPrintBlock("", Nothing))
 				If genMode = modXPressReportsEnums.GenerationModes.Save Or genMode = modXPressReportsEnums.GenerationModes.SaveAndOpen Then
+					' Saved: the default printer writes the pages to the output file.
+					pdoc.PrinterSettings.PrintToFile = True
+					pdoc.PrinterSettings.PrintFileName = sTempOutput
+				Else
 					pdoc.PrinterSettings = PrinterSetting
-					pdoc.Print()
 				End If
+				pdoc.Print()
 			End If
 		ElseIf rep.report_engine_type = modXPressReportsEnums.ReportEngine.ReportManager Then
 			Dim lstSQL As List(Of String) = rep.GetQueries
@@ -1429,11 +1437,12 @@ Public Class XPressReports
 		End If
 		If IO.File.Exists(sTempOutput) Then
 			baFileDataOut = IO.File.ReadAllBytes(sTempOutput)
-			If baFileDataOut IsNot Nothing Then
-				bSuccess = True
+			If baFileDataOut Is Nothing Then
+				bSuccess = False
 			End If
 			IO.File.Delete(sTempOutput)
 		End If
+		IO.File.Delete(sTempCreated) ' left behind when the engine writes to the output name with an extension added
 
 		Return bSuccess
 	End Function
@@ -1442,7 +1451,7 @@ Public Class XPressReports
 		If bClient Then
 			Return XPressReportsProxy().ProcessFilters(sSQL, rd, sErr)
 		Else
-			Dim bSuccess As Boolean
+			Dim bSuccess As Boolean = True
 
 			Dim bStartDate As Boolean = rd.is_start_date
 			Dim bEndDate As Boolean = rd.is_end_date
@@ -1547,6 +1556,7 @@ Public Class XPressReports
 					bmpPreview.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
 					baImage = ms.ToArray
 				End Using
+				bmpPreview.Dispose()
 			End If
 			Return baImage
 		End If
@@ -1614,7 +1624,7 @@ Public Class XPressReports
 								nRowHeight = img.Height
 								oWS.Row(r + 2).Height = ExcelHelper.Pixel2RowHeight(nRowHeight)
 							End If
-							Dim excelImage As OfficeOpenXml.Drawing.ExcelPicture = oWS.Drawings.AddPicture("pic" & r.ToString & c.ToString, img)
+							Dim excelImage As OfficeOpenXml.Drawing.ExcelPicture = oWS.Drawings.AddPicture("pic" & r.ToString & "_" & c.ToString, img)
 							excelImage.EditAs = OfficeOpenXml.Drawing.eEditAs.TwoCell
 							excelImage.From.Column = c
 							excelImage.From.Row = r + 1
@@ -1694,7 +1704,12 @@ Public Class XPressReports
 			End Select
 			lstFields = New List(Of String)
 			dt = g_DbAppConn.GetDataTableBySQL(String.Format(sSQL, If(sTable, "").Replace("'", "''")), Nothing, Nothing, sErr)
-			If dt IsNot Nothing Then
+			If dt IsNot Nothing AndAlso g_DbAppConn.ConnectionType = "System.Data.OleDb" Then
+				' The OleDb query returns a row of the table itself: its columns are the fields.
+				For Each dc As DataColumn In dt.Columns
+					lstFields.Add(dc.ColumnName)
+				Next
+			ElseIf dt IsNot Nothing Then
 				For Each dr As DataRow In dt.Rows
 					lstFields.Add(CStr(dr("name")))
 				Next
@@ -2625,7 +2640,10 @@ Public Class XPressReports
 	End Function
 
 	Public Function CancelGenerateReportAsync(ct As System.Threading.CancellationToken) As IAsyncResult Implements IXPressReports.CancelGenerateReportAsync
-		Return XPressReportsProxy().CancelGenerateReportAsync(ct)
+		If bClient Then
+			Return XPressReportsProxy().CancelGenerateReportAsync(ct)
+		End If
+		Return Nothing
 	End Function
 
 	Private Sub GetDataTableBySQLFromAppDBAsync(state As Object)

@@ -25,14 +25,15 @@ Public Class FooterPrintBlock
     Public Overrides Sub Draw(ByVal g As Graphics, ByVal codes As System.Collections.Generic.Dictionary(Of CodeEnum, String))
 
 
-        Dim format As New StringFormat()
-        format.Trimming = StringTrimming.Word
-        ' NoWrap keeps the text on one line. Text that is too wide is trimmed at a word boundary.
-        format.FormatFlags = StringFormatFlags.NoWrap
-        format.Alignment = StringAlignment.Far
+        Using format As New StringFormat()
+            format.Trimming = StringTrimming.Word
+            ' NoWrap keeps the text on one line. Text that is too wide is trimmed at a word boundary.
+            format.FormatFlags = StringFormatFlags.NoWrap
+            format.Alignment = StringAlignment.Far
 
-        g.DrawString(String.Format(m_sFormat, codes(CodeEnum.PageNo), codes(CodeEnum.Pages)) _
-        , font, New SolidBrush(Color.Black), Rectangle, format)
+            g.DrawString(String.Format(m_sFormat, codes(CodeEnum.PageNo), codes(CodeEnum.Pages)) _
+            , font, Brushes.Black, Rectangle, format)
+        End Using
     End Sub
 
     Public Overrides Function GetSize(ByVal g As Drawing.Graphics, ByVal metrics As DocumentMetrics) As Drawing.SizeF
@@ -89,10 +90,11 @@ Public Class HeaderPrintBlock
         If Not String.IsNullOrEmpty(m_LogoPath) AndAlso File.Exists(m_LogoPath) Then
             ' An unreadable logo file is ignored, so the title is still drawn.
             Try
-                Dim img = Image.FromFile(m_LogoPath)
-                ' The logo is scaled to the fixed imgHeight of 75, keeping its aspect ratio: a
-                ' 300x150 image is drawn at 150x75.
-                g.DrawImage(img, New RectangleF(Rectangle.X, Rectangle.Y, img.Width * (imgHeight / img.Height), imgHeight))
+                Using img = Image.FromFile(m_LogoPath)
+                    ' The logo is scaled to the fixed imgHeight of 75, keeping its aspect ratio: a
+                    ' 300x150 image is drawn at 150x75.
+                    g.DrawImage(img, New RectangleF(Rectangle.X, Rectangle.Y, img.Width * (imgHeight / img.Height), imgHeight))
+                End Using
             Catch
             End Try
         End If

@@ -51,9 +51,11 @@ Public Class cXPressReportsServiceHost
     End Sub
 
     Public Function StartServiceHost(ByVal iSSLPort As Integer, ByVal cert As X509Certificate2, Optional ByVal bUseWindowsAuth As Boolean = False) As System.ServiceModel.ServiceHost
-        ' An open host is closed before being replaced.
+        ' An open host is closed before being replaced, one in any other state is aborted.
         If (Me.XPressReportsServiceHost IsNot Nothing) AndAlso (Me.XPressReportsServiceHost.State = CommunicationState.Opened) Then
             Me.XPressReportsServiceHost.Close()
+        ElseIf Me.XPressReportsServiceHost IsNot Nothing Then
+            Me.XPressReportsServiceHost.Abort()
         End If
 
         ' Hosting this object directly requires InstanceContextMode.Single, which is set on the
@@ -76,12 +78,12 @@ Public Class cXPressReportsServiceHost
         Dim serviceThrottle As System.ServiceModel.Description.ServiceThrottlingBehavior = Me.XPressReportsServiceHost.Description.Behaviors.Find(Of System.ServiceModel.Description.ServiceThrottlingBehavior)
         If (serviceThrottle Is Nothing) Then
             serviceThrottle = New System.ServiceModel.Description.ServiceThrottlingBehavior
+            Me.XPressReportsServiceHost.Description.Behaviors.Add(serviceThrottle)
         End If
         ' At most 150 calls run at once. Instance and session limits are set to 2000.
         serviceThrottle.MaxConcurrentCalls = 150
         serviceThrottle.MaxConcurrentInstances = 2000
         serviceThrottle.MaxConcurrentSessions = 2000
-        Me.XPressReportsServiceHost.Description.Behaviors.Add(serviceThrottle)
 
         If (Me.m_userNamePasswordValidator IsNot Nothing) Then
             Dim credentials As New System.ServiceModel.Description.ServiceCredentials
@@ -110,7 +112,8 @@ Public Class cXPressReportsServiceHost
             WriteLog("The XPressReports API service is running and is listening on:" & vbCrLf & StrEndpoints)
             Return XPressReportsServiceHost
         Catch e As Exception
-            WriteLog("ERROR:" & vbCrLf & e.Message & "Press any key to stop the service.")
+            WriteLog("ERROR:" & vbCrLf & e.Message & "Press any key to stop the service.", EventLogEntryType.Error)
+            XPressReportsServiceHost.Abort()
         End Try
 
 

@@ -75,7 +75,7 @@ Public Class GenerateReportTests
         End Try
     End Function
 
-    ''' <summary>The text of a PDF that cups-pdf writes to ~/PDF after dtSince holding sMarker; Nothing after a minute.</summary>
+    ''' <summary>The text of a PDF that cups-pdf writes to ~/PDF after dtSince holding sMarker (spaces aside); Nothing after a minute.</summary>
     Private Shared Function WaitForPrinted(sMarker As String, dtSince As DateTime) As String
         Dim sFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim sw As Stopwatch = Stopwatch.StartNew()
@@ -83,7 +83,8 @@ Public Class GenerateReportTests
             If Directory.Exists(sFolder) Then
                 For Each sFile As String In Directory.GetFiles(sFolder, "*.pdf").Where(Function(f) File.GetLastWriteTimeUtc(f) >= dtSince.AddSeconds(-2))
                     Dim s As String = PdfToText(sFile)
-                    If s IsNot Nothing AndAlso s.Contains(sMarker) Then Return s
+                    ' pdftotext may split a word where the glyphs stand apart ("7ca1" as "7 ca1").
+                    If s IsNot Nothing AndAlso s.Replace(" ", "").Contains(sMarker.Replace(" ", "")) Then Return s
                 Next
             End If
             Threading.Thread.Sleep(500)
@@ -173,15 +174,21 @@ Public Class GenerateReportTests
     End Sub
 
     <Fact>
-    Public Sub GridViewPdfPrintsTheTitleAndRowsOnTheDefaultPrinter()
+    Public Sub GridViewPdfSavesToTheOutputAndPrintsTheTitleAndRowsOnTheGivenPrinter()
         Using dbs As New TestDatabases()
             FillCustomers(dbs)
             Dim xpr As XPressReports.XPressReports = dbs.NewService()
-            Dim sTitle As String = "Grid " & Guid.NewGuid().ToString("N").Substring(0, 10)
-            Dim rep As XPressReports.ReportInformation = SaveReport(xpr, ReportEngine.GridView, OUTPUTMODES.PDF, "SELECT id, name, city FROM customers ORDER BY id", sTitle)
-            Dim dtStart As DateTime = DateTime.UtcNow
+            Dim rep As XPressReports.ReportInformation = SaveReport(xpr, ReportEngine.GridView, OUTPUTMODES.PDF, "SELECT id, name, city FROM customers ORDER BY id", "Saved grid")
             Dim sErr As String = ""
-            Assert.True(Generate(xpr, rep, sErr) IsNot Nothing, sErr)
+            Assert.NotEmpty(Generate(xpr, rep, sErr))
+
+            ' Printer settings print the pages there.
+            Dim sTitle As String = "Grid " & Guid.NewGuid().ToString("N").Substring(0, 10)
+            rep.title = sTitle
+            Dim ps As New Printing.PrinterSettings With {.Duplex = Printing.Duplex.Simplex}
+            Dim dtStart As DateTime = DateTime.UtcNow
+            Dim ba() As Byte = Nothing
+            Assert.True(xpr.GenerateReport(rep, rep.BuildDefaultReportValues(), GenerationModes.Save, ba, XPressReports.XPressReports.SerializePrintSettings(ps), False, sErr), sErr)
             Dim sText As String = WaitForPrinted(sTitle, dtStart)
             Assert.True(sText IsNot Nothing, "No printed PDF with the title arrived in ~/PDF")
             For Each s As String In {"name", "city", "Ann", "Oslo", "Bob, Jr.", "Rome", "Page 1 of 1"}
@@ -219,6 +226,9 @@ Public Class GenerateReportTests
             Assert.True(xpr.ProcessFilters(sSQL, rv, sErr), sErr)
             Assert.Equal("SELECT id FROM sales WHERE region_id IN (1, 2, 3, -1) AND amount >= 10 AND sold_on BETWEEN '2024-03-01' AND '2024-03-31'" &
                 " AND minute BETWEEN 510 AND 1035 AND '08:30:00' < '17:15:00.5' ORDER BY amount DESC", sSQL)
+            ' Without filters, dates or times there is nothing to replace, and that succeeds.
+            Dim sPlain As String = "SELECT id FROM sales"
+            Assert.True(xpr.ProcessFilters(sPlain, New XPressReports.XPRReportValues(), sErr), sErr)
 
             ' A chosen value replaces the query's ids; the report's SQL so filled runs on the application DB.
             rv.lstFilterDatas(0).sValue = "2"
@@ -263,7 +273,7 @@ Public Class GenerateReportTests
             rep.sql_query = "SELECT id FROM customers WHERE id > 9"
             rep.sql_query_2 = "SELECT id FROM orders WHERE id > 9"
             Dim baEmpty() As Byte = Nothing
-            xpr.GenerateReport(rep, rep.BuildDefaultReportValues(), GenerationModes.Save, baEmpty, Nothing, False, sErr)
+            Assert.False(xpr.GenerateReport(rep, rep.BuildDefaultReportValues(), GenerationModes.Save, baEmpty, Nothing, False, sErr))
             Assert.Equal("No Data Available for Print", sErr)
             xpr.ShutdownXPressReports()
         End Using
@@ -279,7 +289,8 @@ Public Class GenerateReportTests
             Dim dtStart As DateTime = DateTime.UtcNow
             Dim sErr As String = ""
             Dim ba() As Byte = Nothing
-            xpr.GenerateReport(rep, rep.BuildDefaultReportValues(), GenerationModes.Print, ba, Nothing, False, sErr)
+            Assert.True(xpr.GenerateReport(rep, rep.BuildDefaultReportValues(), GenerationModes.Print, ba, Nothing, False, sErr), sErr)
+            Assert.Equal("", sErr)
             Dim sText As String = WaitForPrinted(sTitle, dtStart)
             Assert.True(sText IsNot Nothing, "No printed PDF with the title arrived in ~/PDF")
             For Each s As String In {"Ann", "Oslo", "Bob, Jr.", "Page 1 of 1"}

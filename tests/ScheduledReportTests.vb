@@ -196,7 +196,7 @@ Public Class ScheduledReportTests
             Directory.CreateDirectory(sPdf)
             Dim iBefore As Integer = Directory.GetFiles(sPdf).Length
             Assert.True(xpr.RunScheduledReportNow(sr.id, sErr), sErr)
-            Assert.Equal("No Data Available for Print", sErr) ' the given print path reports this after printing
+            Assert.Equal("", sErr)
             Assert.True(WaitForFiles(sPdf, iBefore + 1, 30000).Length > iBefore, "no print job arrived in " & sPdf)
             AssertRecent(xpr.LoadScheduledReport(sr.id).last_report_success)
             xpr.ShutdownXPressReports()

@@ -13,17 +13,21 @@ Public Class ServiceHostTests
         Return iPort
     End Function
 
-    ''' <summary>
-    ''' Starts a host on the test databases, runs the test with its port, then stops the host. Under Mono, opening a
-    ''' net.tcp host or client leaves an ambient transaction on the opening thread that later SQLite connections there
-    ''' would join, so all of it runs on a thread of its own, which ends with it.
-    ''' </summary>
+    ''' <summary>Starts a host on the test databases, runs the test with its port, then stops the host.</summary>
     Private Shared Sub WithHost(test As Action(Of Integer))
+        OnOwnThread(Sub() RunWithHost(test))
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono, opening a net.tcp host or client leaves an ambient transaction on the opening thread that later
+    ''' SQLite connections there would join, so the test runs on a thread of its own, which ends with it.
+    ''' </summary>
+    Private Shared Sub OnOwnThread(test As Action)
         Dim failure As Exception = Nothing
         Dim worker As New System.Threading.Thread(
             Sub()
                 Try
-                    RunWithHost(test)
+                    test()
                 Catch ex As Exception
                     failure = ex
                 End Try
@@ -97,6 +101,9 @@ Public Class ServiceHostTests
                 sErr = ""
                 Assert.Null(client.GetDataTableBySQL("SELECT * FROM no_such_table", Nothing, Nothing, sErr))
                 Assert.Contains("no_such_table", sErr)
+
+                ' The host answers a client's cancel itself.
+                Assert.Null(client.CancelGenerateReportAsync(System.Threading.CancellationToken.None))
             End Sub)
     End Sub
 
@@ -128,6 +135,23 @@ Public Class ServiceHostTests
                     client.CloseChannel()
                 End Try
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AHostThatCannotOpenLogsTheCauseAsAnErrorAndReturnsNothing()
+        Dim lsErrors As New List(Of String)
+        Dim host As New XPressReports.cXPressReportsServiceHost(
+            Sub(sMsg, eType, eSource)
+                If eType = Ralvaria.Utilities.Logging.LOG_TYPE.ERROR_LOG Then lsErrors.Add(sMsg)
+            End Sub, Nothing)
+        Dim taken As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, 0)
+        taken.Start()
+        Try
+            OnOwnThread(Sub() Assert.Null(host.StartServiceHost(CType(taken.LocalEndpoint, System.Net.IPEndPoint).Port, Nothing, True)))
+        Finally
+            taken.Stop()
+        End Try
+        Assert.Contains(lsErrors, Function(s) s.StartsWith("ERROR:"))
     End Sub
 
     <Fact>
