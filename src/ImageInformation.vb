@@ -23,7 +23,7 @@ Public Class ImageInformation
     Public iImageID As Integer = -1
     Public sImageDescription As String = ""
 
-    Public imgImageImageOriginal As Image = Nothing
+    Public imgImageOriginal As Image = Nothing
     Public imgImageZoomed As Image = Nothing
     Private m_rectRef As Rectangle = New Rectangle
     Public Property rectRef() As Rectangle
@@ -36,13 +36,13 @@ Public Class ImageInformation
     End Property
 
     Public Sub SetOriginalImage(ByVal imgOriginal As System.Drawing.Image)
-        imgImageImageOriginal = imgOriginal
+        imgImageOriginal = imgOriginal
         iHeight = imgOriginal.Height
         iWidth = imgOriginal.Width
     End Sub
 
     Public Function GetOriginalImage() As System.Drawing.Image
-        Return imgImageImageOriginal
+        Return imgImageOriginal
     End Function
 
     Public Function GetZoomedImage() As System.Drawing.Image
@@ -60,7 +60,7 @@ Public Class ImageInformation
     ''' re-read from the resulting image.
     ''' </summary>
     Public Sub ZoomImage(ByVal iZoomFactor As Integer)
-        SetImageZoom(imgImageZoomed, imgImageImageOriginal, iZoomFactor)
+        SetImageZoom(imgImageZoomed, imgImageOriginal, iZoomFactor)
         If imgImageZoomed Is Nothing Then Exit Sub ' no zoomed image could be made: the zoom stays as it was
         iZoomedWidth = imgImageZoomed.Width
         iZoomedHeight = imgImageZoomed.Height

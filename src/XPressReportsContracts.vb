@@ -96,7 +96,7 @@ Public Class AsyncResult
     Implements IDisposable
 
     ' Private members
-    Private m_manualResentEvent As Threading.ManualResetEvent
+    Private m_manualResetEvent As Threading.ManualResetEvent
     Private m_state As Object
     Private m_callback As AsyncCallback
     Private _Exception As Exception
@@ -113,12 +113,12 @@ Public Class AsyncResult
     Public Sub New(cb As AsyncCallback, state As Object)
         m_callback = cb
         m_state = state 'the AsyncState
-        m_manualResentEvent = New Threading.ManualResetEvent(False) 'creating this internally. is should get set
+        m_manualResetEvent = New Threading.ManualResetEvent(False) 'creating this internally. is should get set
 
     End Sub
     ReadOnly Property IsCompleted As Boolean Implements IAsyncResult.IsCompleted
         Get
-            Return m_manualResentEvent.WaitOne(0, False)
+            Return m_manualResetEvent.WaitOne(0, False)
         End Get
     End Property
 
@@ -130,7 +130,7 @@ Public Class AsyncResult
 
     Public ReadOnly Property AsyncWait As Threading.ManualResetEvent
         Get
-            Return m_manualResentEvent
+            Return m_manualResetEvent
         End Get
     End Property
     ReadOnly Property AsyncState As Object Implements IAsyncResult.AsyncState
@@ -144,7 +144,7 @@ Public Class AsyncResult
         End Get
     End Property
     Public Sub Complete()
-        m_manualResentEvent.Set()
+        m_manualResetEvent.Set()
         If m_callback IsNot Nothing Then
             m_callback(Me)
         End If
@@ -156,10 +156,10 @@ Public Class AsyncResult
         If Not Me.disposedValue Then
             If disposing Then
                 ' close wait handle (very important)
-                m_manualResentEvent.Close()
-                m_manualResentEvent.Dispose()
+                m_manualResetEvent.Close()
+                m_manualResetEvent.Dispose()
                 ' clean up
-                m_manualResentEvent = Nothing
+                m_manualResetEvent = Nothing
                 m_state = Nothing
                 m_callback = Nothing
             End If

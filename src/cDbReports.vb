@@ -206,9 +206,9 @@ Public Class cDbReports
         Return sReturn
     End Function
 
-    Private Function UpdateDefaultsReportTable(sTable As String, memConn As DbConnection, memconnTrans As DbTransaction, localConn As DbConnection, localConnTrans As DbTransaction, ByRef sErr As String) As Boolean
+    Private Function UpdateDefaultsReportTable(sTable As String, memConn As DbConnection, memConnTrans As DbTransaction, localConn As DbConnection, localConnTrans As DbTransaction, ByRef sErr As String) As Boolean
         Dim bRet As Boolean = True
-        Dim dtDefaults As DataTable = GetDataTableBySQL("SELECT " & GetSelectsForDefaultMigration(sTable, True) & " FROM " & sTable, memConn, memconnTrans, sErr)
+        Dim dtDefaults As DataTable = GetDataTableBySQL("SELECT " & GetSelectsForDefaultMigration(sTable, True) & " FROM " & sTable, memConn, memConnTrans, sErr)
         If dtDefaults Is Nothing Then Return False
         If dtDefaults.Rows.Count = 0 Then Return True
         'version, a unique identifier (name except reports), 
@@ -309,16 +309,16 @@ Public Class cDbReports
 
         'next Remove if a local match is Removed
         For Each drLocalRow As DataRow In dtLocal.Rows
-            Dim bfound As Boolean = False
+            Dim bFound As Boolean = False
             Dim drs As DataRow()
             If sTable = "xpr_reports_filters" Then
                 drs = dtDefaults.Select("report_name='" & NullToString(drLocalRow("report_name"), "") & "' AND filter_name='" & NullToString(drLocalRow("filter_name"), "") & "'")
             Else
                 drs = dtDefaults.Select("name='" & NullToString(drLocalRow("name"), "") & "'")
             End If
-            If Not drs Is Nothing AndAlso drs.Count > 0 Then bfound = True
+            If Not drs Is Nothing AndAlso drs.Count > 0 Then bFound = True
 
-            If Not bfound Then
+            If Not bFound Then
                 Dim sSQL As String = "UPDATE " & sTable & " SET deleted_at=NOW() WHERE id=" & NullToInteger(drLocalRow("id"), -1)
                 bRet = bRet AndAlso ExecuteNonQuery(sSQL, sErr, localConn, localConnTrans) > 0
             End If
@@ -359,28 +359,28 @@ Public Class cDbReports
         End If
 
         Dim memConn As DbConnection = Nothing
-        Dim memconnTrans As DbTransaction = Nothing
+        Dim memConnTrans As DbTransaction = Nothing
         Dim localConn As DbConnection = Nothing
         Dim localConnTrans As DbTransaction = Nothing
         Try
             'Create and Load the Defaults Reports Database into Memory
             memConn = CreateDbConnection("Data Source=:memory:;", "System.Data.SQLite", sErr)
             memConn.Open()
-            memconnTrans = memConn.BeginTransaction()
+            memConnTrans = memConn.BeginTransaction()
             localConn = CreateDbConnection(sErr)
             localConn.Open()
             localConnTrans = localConn.BeginTransaction()
 
             'Create the Tables
-            ExecuteNonQuery("CREATE TABLE xpr_reports " & g_htXPressReportsCreateStatements("xpr_reports"), sErr, memConn, memconnTrans)
-            ExecuteNonQuery("CREATE TABLE xpr_filters " & g_htXPressReportsCreateStatements("xpr_filters"), sErr, memConn, memconnTrans)
-            ExecuteNonQuery("CREATE TABLE xpr_reports_filters " & g_htXPressReportsCreateStatements("xpr_reports_filters"), sErr, memConn, memconnTrans)
-            ExecuteNonQuery("CREATE TABLE xpr_report_sections " & g_htXPressReportsCreateStatements("xpr_report_sections"), sErr, memConn, memconnTrans)
-            ExecuteNonQuery("CREATE TABLE xpr_files " & g_htXPressReportsCreateStatements("xpr_files"), sErr, memConn, memconnTrans)
+            ExecuteNonQuery("CREATE TABLE xpr_reports " & g_htXPressReportsCreateStatements("xpr_reports"), sErr, memConn, memConnTrans)
+            ExecuteNonQuery("CREATE TABLE xpr_filters " & g_htXPressReportsCreateStatements("xpr_filters"), sErr, memConn, memConnTrans)
+            ExecuteNonQuery("CREATE TABLE xpr_reports_filters " & g_htXPressReportsCreateStatements("xpr_reports_filters"), sErr, memConn, memConnTrans)
+            ExecuteNonQuery("CREATE TABLE xpr_report_sections " & g_htXPressReportsCreateStatements("xpr_report_sections"), sErr, memConn, memConnTrans)
+            ExecuteNonQuery("CREATE TABLE xpr_files " & g_htXPressReportsCreateStatements("xpr_files"), sErr, memConn, memConnTrans)
 
-            memconnTrans.Commit()
-            memconnTrans.Dispose()
-            memconnTrans = Nothing
+            memConnTrans.Commit()
+            memConnTrans.Dispose()
+            memConnTrans = Nothing
 
             Dim sDefaultReportsContents As String = System.IO.File.ReadAllText(sDefaultReportsFile)
             If String.IsNullOrWhiteSpace(sDefaultReportsContents) Then Return True
@@ -388,24 +388,24 @@ Public Class cDbReports
             Dim sSQLReportsFilesContents As String = System.IO.File.ReadAllText(sSQLDefaultReportsFilesFilename)
             If String.IsNullOrWhiteSpace(sSQLReportsFilesContents) Then Return True
 
-            Dim command As DbCommand = NewDbCommand(sSQLReportsFilesContents, memConn, memconnTrans)
+            Dim command As DbCommand = NewDbCommand(sSQLReportsFilesContents, memConn, memConnTrans)
             command.ExecuteNonQuery()
 
             command.CommandText = sDefaultReportsContents
             command.ExecuteNonQuery()
 
             'Call UpdateDefaultsReportTable for each table
-            memconnTrans = memConn.BeginTransaction()
-            bRet = UpdateDefaultsReportTable("xpr_report_sections", memConn, memconnTrans, localConn, localConnTrans, sErr)
-            If bRet Then bRet = UpdateDefaultsReportTable("xpr_files", memConn, memconnTrans, localConn, localConnTrans, sErr)
-            If bRet Then bRet = UpdateDefaultsReportTable("xpr_filters", memConn, memconnTrans, localConn, localConnTrans, sErr)
-            If bRet Then bRet = UpdateDefaultsReportTable("xpr_reports", memConn, memconnTrans, localConn, localConnTrans, sErr)
-            If bRet Then bRet = UpdateDefaultsReportTable("xpr_reports_filters", memConn, memconnTrans, localConn, localConnTrans, sErr)
+            memConnTrans = memConn.BeginTransaction()
+            bRet = UpdateDefaultsReportTable("xpr_report_sections", memConn, memConnTrans, localConn, localConnTrans, sErr)
+            If bRet Then bRet = UpdateDefaultsReportTable("xpr_files", memConn, memConnTrans, localConn, localConnTrans, sErr)
+            If bRet Then bRet = UpdateDefaultsReportTable("xpr_filters", memConn, memConnTrans, localConn, localConnTrans, sErr)
+            If bRet Then bRet = UpdateDefaultsReportTable("xpr_reports", memConn, memConnTrans, localConn, localConnTrans, sErr)
+            If bRet Then bRet = UpdateDefaultsReportTable("xpr_reports_filters", memConn, memConnTrans, localConn, localConnTrans, sErr)
             If bRet Then
-                If Not memconnTrans Is Nothing Then memconnTrans.Commit()
+                If Not memConnTrans Is Nothing Then memConnTrans.Commit()
                 If Not localConnTrans Is Nothing Then localConnTrans.Commit()
             Else
-                If Not memconnTrans Is Nothing Then memconnTrans.Rollback()
+                If Not memConnTrans Is Nothing Then memConnTrans.Rollback()
                 If Not localConnTrans Is Nothing Then localConnTrans.Rollback()
             End If
 
@@ -414,9 +414,9 @@ Public Class cDbReports
             sErr = ex.Message
         Finally
             If bRet Then
-                If Not memconnTrans Is Nothing Then
-                    memconnTrans.Dispose()
-                    memconnTrans = Nothing
+                If Not memConnTrans Is Nothing Then
+                    memConnTrans.Dispose()
+                    memConnTrans = Nothing
                 End If
                 If Not localConnTrans Is Nothing Then
                     localConnTrans.Dispose()

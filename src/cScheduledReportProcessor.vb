@@ -13,7 +13,7 @@ Public Class cScheduledReportProcessor
     Implements IDisposable
 
     Public Delegate Sub RunScheduledReportDelegate(ByVal iScheduledReportID As Integer, ByRef sErr As String)
-    Public Delegate Sub RunScheduledReporObjecttDelegate(ByVal sr As ScheduledReport, ByVal c_xpr As IXPressReports, ByRef sErr As String)
+    Public Delegate Sub RunScheduledReportObjectDelegate(ByVal sr As ScheduledReport, ByVal c_xpr As IXPressReports, ByRef sErr As String)
 
     Private m_xpr As IXPressReports = Nothing
     ''' <summary>
@@ -49,7 +49,7 @@ Public Class cScheduledReportProcessor
         If cReportTimer Is Nothing Then
             cReportTimer = New ScheduleTimer
             AddHandler cReportTimer.Error, AddressOf ScheduleTimerError
-            AddHandler cReportTimer.Elapsed, AddressOf ScheduletimerElapsed
+            AddHandler cReportTimer.Elapsed, AddressOf ScheduleTimerElapsed
         End If
         ' Jobs are cleared and the timer stopped before rebuilding, so a reload never keeps jobs
         ' from the last load.
@@ -145,7 +145,7 @@ Public Class cScheduledReportProcessor
     ''' <summary>
     ''' Reports are run by the job delegates added in SetupReportsTimer. This handler only logs.
     ''' </summary>
-    Sub ScheduletimerElapsed(ByVal sender As System.Object, ByVal e As Schedule.ScheduledEventArgs)
+    Sub ScheduleTimerElapsed(ByVal sender As System.Object, ByVal e As Schedule.ScheduledEventArgs)
         RaiseErrorLog("Scheduled Timer Elapsed:" & e.EventTime, LOG_TYPE.DEBUG_INFO)
     End Sub
 
