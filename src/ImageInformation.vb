@@ -159,12 +159,12 @@ Public Class ImageInformation
         Try
             ' The level is a percentage: 200 gives 2.0, so a 100x50 source becomes a 200x100
             ' bitmap.
-            Dim iPerc As Double = zoomLevel / 100.0
+            Dim dPerc As Double = zoomLevel / 100.0
             ' A level of 0 leaves imageToSet unchanged.
             If zoomLevel <> 0 Then
                 Dim bmpNew As Bitmap = Nothing
                 Try
-                    bmpNew = New Bitmap(iPerc * srcImage.Width, iPerc * srcImage.Height, PixelFormat.Format32bppPArgb)
+                    bmpNew = New Bitmap(dPerc * srcImage.Width, dPerc * srcImage.Height, PixelFormat.Format32bppPArgb)
                 Catch ex As Exception
                     ' If the bitmap cannot be created, for example because it is too large, the
                     ' target image is left as it was.

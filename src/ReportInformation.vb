@@ -170,7 +170,7 @@ Public Class ReportInformation
   ''' file or whose file is deleted; reportman_filename then becomes "". When no row matches,
   ''' every field keeps its initial value, so id stays -1 and liFilters stays empty.
   ''' </summary>
-  Private Sub FillFromID(iReportID As Integer, bIncludeFileData As String, dbConn As IDbConnection)
+  Private Sub FillFromID(iReportID As Integer, bIncludeFileData As Boolean, dbConn As IDbConnection)
     Dim sErr As String = ""
     Dim sSQL As String = ""
 
@@ -253,7 +253,7 @@ Public Class ReportInformation
   ''' contain file_data when bIncludeFileData is set. A Nothing row leaves the object unchanged.
   ''' Filters are not loaded here, so liFilters keeps whatever it already holds.
   ''' </summary>
-  Public Sub FillFromDataRow(dr As DataRow, bIncludeFileData As String)
+  Public Sub FillFromDataRow(dr As DataRow, bIncludeFileData As Boolean)
     If dr IsNot Nothing Then
       id = NullToInteger(dr("id"), -1)
       version = NullToInteger(dr("version"), -1)

@@ -290,14 +290,14 @@ Public Class cDbReports
                     End If
                 Next
 
-                Dim iParam1 As Integer = 0
-                Dim iParam2 As Integer = -1
+                Dim iRowsAffected As Integer = 0
+                Dim iLastInsertedID As Integer = -1
                 If iLocalVersion = -1 Then
-                    bRet = InsertRecord(lsFields, loData, sTable, iParam1, localConn, localConnTrans, sErr, False, iParam2)
+                    bRet = InsertRecord(lsFields, loData, sTable, iRowsAffected, localConn, localConnTrans, sErr, False, iLastInsertedID)
                 ElseIf iLocalVersion < iDefaultVersion Then
                     Dim sWhere As String = " WHERE id=" & iLocalID
-                    iParam1 = UpdateRecord(lsFields, loData, sTable, "", sWhere, iParam1, localConn, localConnTrans, sErr, False)
-                    If iParam1 < 0 Then
+                    iRowsAffected = UpdateRecord(lsFields, loData, sTable, "", sWhere, iRowsAffected, localConn, localConnTrans, sErr, False)
+                    If iRowsAffected < 0 Then
                         bRet = False
                     End If
                 End If
@@ -730,8 +730,6 @@ Public Class cDbReports
     End Function
 
     Public Function LoadFilter(iID As Integer, Optional ByRef sErr As String = "") As XPRFilter Implements IcDbReports.LoadFilter
-        Dim hsReturnValue As Hashtable = New Hashtable
-
         Dim sql As String = "SELECT * FROM xpr_filters WHERE id = @id AND deleted_at IS NULL"
         Dim params As List(Of DbParameter) = New List(Of DbParameter)
         params.Add(NewDbParameter("@id", DbType.Int32, iID))
@@ -999,12 +997,12 @@ Public Class cDbReports
     'Scheduler Specific Functions
     Public Function GetVisibleReports(bIncludeFileData As Boolean, sReportIDs As String, ByRef sErr As String) As List(Of ReportInformation) Implements IcDbReports.GetVisibleReports
         Dim lr As List(Of ReportInformation) = New List(Of ReportInformation)
-        Dim sConn As DbConnection = Nothing
+        Dim conn As DbConnection = Nothing
         Try
             Dim sql As String
             'disregard all reports not in the report section.
-            sConn = CreateDbConnection()
-            sConn.Open()
+            conn = CreateDbConnection()
+            conn.Open()
             Dim sqlReportIDSelection As String = ""
             If Not String.IsNullOrEmpty(sReportIDs) Then
                 Dim lsIDs As List(Of String) = New List(Of String)
@@ -1021,22 +1019,22 @@ Public Class cDbReports
             sql &= "LEFT JOIN xpr_report_sections ON xpr_report_sections.id=parent_section_id "
             sql &= "LEFT JOIN xpr_files on xpr_files.id = xpr_reports.file_id and xpr_files.deleted_at IS NULL "
             sql &= "WHERE xpr_report_sections.visible <> 0 " & sqlReportIDSelection & " AND xpr_reports.visible <> 0 AND xpr_reports.deleted_at IS NULL  ORDER by xpr_reports.sort_order ASC "
-            Dim dt As DataTable = GetDataTableBySQL(sql, sConn, Nothing, sErr)
+            Dim dt As DataTable = GetDataTableBySQL(sql, conn, Nothing, sErr)
 
             If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
-                    lr.Add(New ReportInformation(dr, Me, bIncludeFileData, sConn))
+                    lr.Add(New ReportInformation(dr, Me, bIncludeFileData, conn))
                 Next
             End If
         Catch ex As Exception
             sErr = ex.Message
         Finally
-            If Not sConn Is Nothing Then
-                If sConn.State = ConnectionState.Open Then
-                    sConn.Close()
+            If Not conn Is Nothing Then
+                If conn.State = ConnectionState.Open Then
+                    conn.Close()
                 End If
-                sConn.Dispose()
-                sConn = Nothing
+                conn.Dispose()
+                conn = Nothing
             End If
         End Try
         Return lr
@@ -1146,7 +1144,7 @@ Public Class cDbReports
             Return False
         End If
         'Clean the filters of any records not in the list
-        Dim lsParentIDs As String = ""
+        Dim sSavedIDs As String = ""
         Dim iIndex As Integer = 0
         For Each iwiFilter As ItemWithID In lsFilters
             lsNames.Clear()
@@ -1159,16 +1157,16 @@ Public Class cDbReports
                 sErr = "Failed to query Filters. " & sErr
                 Return False
             End If
-            Dim iFilterID As Integer = -1
-            Dim iFilterVersion As Integer = 0
+            Dim iReportFilterID As Integer = -1
+            Dim iReportFilterVersion As Integer = 0
             If drs.Count > 0 Then
-                iFilterID = NullToInteger(drs(0)("id"), -1)
-                iFilterVersion = NullToInteger(drs(0)("version"), -1)
+                iReportFilterID = NullToInteger(drs(0)("id"), -1)
+                iReportFilterVersion = NullToInteger(drs(0)("version"), -1)
             End If
 
             If g_bAllowDefaultReportChanges Then
                 lsNames.Add("version")
-                loData.Add(iFilterVersion + 1)     'This is the default version
+                loData.Add(iReportFilterVersion + 1)     'This is the default version
                 lsNames.Add("is_default")
                 loData.Add(True)
             End If
@@ -1188,15 +1186,15 @@ Public Class cDbReports
             lsNames.Add("updated_at")
             loData.Add(UtcNowForDBInsert())
 
-            If iFilterID > 0 Then
-                bRet = UpdateRecord(lsNames, loData, "xpr_reports_filters", conn.ConnectionString, " WHERE id=" & iFilterID, , conn, trans, sErr, False) > 0
+            If iReportFilterID > 0 Then
+                bRet = UpdateRecord(lsNames, loData, "xpr_reports_filters", conn.ConnectionString, " WHERE id=" & iReportFilterID, , conn, trans, sErr, False) > 0
             Else
                 lsNames.Add("created_at")
                 loData.Add(UtcNowForDBInsert())
-                bRet = InsertRecord(lsNames, loData, "xpr_reports_filters", , conn, trans, sErr, False, iFilterID)
+                bRet = InsertRecord(lsNames, loData, "xpr_reports_filters", , conn, trans, sErr, False, iReportFilterID)
             End If
             If bRet Then
-                lsParentIDs &= iFilterID & ","
+                sSavedIDs &= iReportFilterID & ","
             End If
 
             iIndex += 1
@@ -1204,10 +1202,10 @@ Public Class cDbReports
 
         'Set all the ones not in this list to deleted
         If bRet Then
-            lsParentIDs = lsParentIDs.TrimEnd(","c)
-            If String.IsNullOrEmpty(lsParentIDs) Then lsParentIDs = "-1" 'IF lsParentIDs is empty, Remove EVERYTHING from this filter
+            sSavedIDs = sSavedIDs.TrimEnd(","c)
+            If String.IsNullOrEmpty(sSavedIDs) Then sSavedIDs = "-1" 'IF sSavedIDs is empty, Remove EVERYTHING from this filter
             bRet = ExecuteNonQuery("UPDATE xpr_reports_filters set deleted_at=NOW(),updated_at=NOW() where deleted_at IS NULL and report_id=" &
-                      report_id & " and ID NOT IN(" & lsParentIDs & ")", sErr, conn, trans) >= 0
+                      report_id & " and ID NOT IN(" & sSavedIDs & ")", sErr, conn, trans) >= 0
             If Not bRet Then sErr = "Failed to Update xpr_reports_filters. " & sErr
         End If
 
@@ -1570,7 +1568,7 @@ Public Class cDbReports
             Return False
         End If
         'Clean the filters of any records not in the list
-        Dim lsParentIDs As String = ""
+        Dim sSavedIDs As String = ""
         For Each srfi As ScheduledReportFilter In sr.liScheduledReportFilters
             lsNames.Clear()
             loData.Clear()
@@ -1607,17 +1605,17 @@ Public Class cDbReports
                 bRet = InsertRecord(lsNames, loData, "xpr_scheduled_reports_filters", , conn, trans, sErr, False, srfi.id)
             End If
             If bRet Then
-                lsParentIDs &= srfi.id & ","
+                sSavedIDs &= srfi.id & ","
             End If
         Next
 
         'Set all the ones not in this list to deleted
         If bRet Then
-            lsParentIDs = lsParentIDs.TrimEnd(","c)
-            'IF lsParentIDs is empty, Remove EVERYTHING from this filter
-            If String.IsNullOrEmpty(lsParentIDs) Then lsParentIDs = "-1"
+            sSavedIDs = sSavedIDs.TrimEnd(","c)
+            'IF sSavedIDs is empty, Remove EVERYTHING from this filter
+            If String.IsNullOrEmpty(sSavedIDs) Then sSavedIDs = "-1"
             bRet = ExecuteNonQuery("UPDATE xpr_scheduled_reports_filters set deleted_at=NOW(),updated_at=NOW() where deleted_at IS NULL and scheduled_report_id=" &
-                                               sr.id & " and ID NOT IN(" & lsParentIDs & ")", sErr, conn, trans) >= 0
+                                               sr.id & " and ID NOT IN(" & sSavedIDs & ")", sErr, conn, trans) >= 0
         End If
         Return bRet
     End Function
@@ -1733,7 +1731,7 @@ Public Class cDbReports
         Dim conn As DbConnection = Nothing
         Dim trans As DbTransaction = Nothing
         Try
-            Dim sTrans As String = ""
+            Dim sSQL As String = ""
             conn = CreateDbConnection()
             conn.Open()
             trans = conn.BeginTransaction()
@@ -1750,8 +1748,8 @@ Public Class cDbReports
             Next
             'Now Update all the Version numbers that were changed, in one call so it's more efficient
             If g_bAllowDefaultReportChanges Then
-                sTrans = "UPDATE xpr_report_sections set version=version+1, is_default=1"
-                ExecuteNonQuery(sTrans, sErr, conn, trans)
+                sSQL = "UPDATE xpr_report_sections set version=version+1, is_default=1"
+                ExecuteNonQuery(sSQL, sErr, conn, trans)
             End If
 
         Catch ex As Exception
@@ -1806,12 +1804,12 @@ Public Class cDbReports
 
             If Not bSkipIDs Then writer.WriteLine(dr("sql") + ";")
 
-            Dim dataset As DataSet = New DataSet()
-            NewDbDataAdapter("PRAGMA table_info(" + dr("name") & ")", conn).Fill(dataset)
+            Dim dsTableInfo As DataSet = New DataSet()
+            NewDbDataAdapter("PRAGMA table_info(" + dr("name") & ")", conn).Fill(dsTableInfo)
             Dim sColNames As String = ""    'The name of the fields in parenthesis
             Dim sColData As String = "'VALUES(' || "    'contains the names of the fields with data to insert
 
-            For Each sourceTable As DataTable In dataset.Tables
+            For Each sourceTable As DataTable In dsTableInfo.Tables
                 Dim iColNumber As Integer = 0
                 For Each infoRow As DataRow In sourceTable.Rows
                     If infoRow.ItemArray.Length <= 0 Then Continue For ' would anyone have a table with no fields?
@@ -1831,13 +1829,12 @@ Public Class cDbReports
             Next
             sColData = "SELECT 'INSERT INTO ' || '""" + dr("name") & """' || ' (" & sColNames & (") ' || " + sColData + "|| ')' FROM  """ + dr("name")) & """"
 
-            Dim command As DbCommand = NewDbCommand(sColData, conn)
-            Dim dataset2 As DataSet = New DataSet()
-            NewDbDataAdapter(sColData, conn).Fill(dataset2)
-            For Each sourceTable As DataTable In dataset2.Tables
-                For Each dataRow As DataRow In sourceTable.Rows
-                    If dataRow.ItemArray.Length <= 0 Then Continue For
-                    writer.WriteLine(dataRow.ItemArray(0).ToString() + ";")
+            Dim dsInsertRows As DataSet = New DataSet()
+            NewDbDataAdapter(sColData, conn).Fill(dsInsertRows)
+            For Each sourceTable As DataTable In dsInsertRows.Tables
+                For Each drInsert As DataRow In sourceTable.Rows
+                    If drInsert.ItemArray.Length <= 0 Then Continue For
+                    writer.WriteLine(drInsert.ItemArray(0).ToString() + ";")
                 Next
             Next
         Next
@@ -2010,16 +2007,16 @@ Public Class cDbReports
                     Dim liFilterIDs As List(Of Integer) = New List(Of Integer)
                     If Not drs Is Nothing AndAlso drs.Rows.Count > 0 Then
                         For Each dr As DataRow In drs.Rows
-                            Dim bExcludeFilter As Boolean = True
+                            Dim bIncludeFilter As Boolean = True
 
                             If liFilterIDs.Contains(NullToInteger(dr("id"), -1)) Then
-                                bExcludeFilter = False
+                                bIncludeFilter = False
                             Else
-                                bExcludeFilter = True
+                                bIncludeFilter = True
                                 liFilterIDs.Add(NullToInt(dr("id"), -1))
                             End If
 
-                            If bExcludeFilter Then
+                            If bIncludeFilter Then
                                 If NullToString(dr("name"), "") <> "Start Time" And
                                 NullToString(dr("name"), "") <> "End Time" And
                                 NullToString(dr("name"), "") <> "Start Date" And
@@ -2051,9 +2048,9 @@ Public Class cDbReports
                     End If
                     sResult &= drs.Rows.Count & " Filters Exported"
 
-                    Dim drFilterReport As DataTable = GetDataTableBySQL("SELECT f.name as filter_name, r.name AS 'report_name', rf.* FROM xpr_reports_filters rf INNER JOIN xpr_filters AS f on f.id = rf.filter_id INNER JOIN xpr_reports AS r on r.id = rf.report_id  WHERE " & sExtraFilter & " rf.deleted_at IS NULL  AND f.deleted_at IS NULL  AND r.deleted_at IS NULL", conn, trans, sErr)
-                    If Not drFilterReport Is Nothing Then
-                        For Each dr As DataRow In drFilterReport.Rows
+                    Dim dtReportFilters As DataTable = GetDataTableBySQL("SELECT f.name as filter_name, r.name AS 'report_name', rf.* FROM xpr_reports_filters rf INNER JOIN xpr_filters AS f on f.id = rf.filter_id INNER JOIN xpr_reports AS r on r.id = rf.report_id  WHERE " & sExtraFilter & " rf.deleted_at IS NULL  AND f.deleted_at IS NULL  AND r.deleted_at IS NULL", conn, trans, sErr)
+                    If Not dtReportFilters Is Nothing Then
+                        For Each dr As DataRow In dtReportFilters.Rows
 
                             sValues &= NullToInteger(dr("is_default"), -1) & ", "
                             sValues &= NullToInteger(dr("version"), -1) & ", "
@@ -2071,7 +2068,7 @@ Public Class cDbReports
                             sValues = ""
                         Next
                     End If
-                    sResult &= drFilterReport.Rows.Count & " Report Filters Exported"
+                    sResult &= dtReportFilters.Rows.Count & " Report Filters Exported"
                 End If
 
                 writer.WriteLine($"COMMIT;")

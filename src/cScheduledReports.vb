@@ -90,8 +90,8 @@ Public Class ScheduledReport
                 End If
             Next
             If bFound = False Then
-                Dim rfv2 As New XPRReportFilterValue(rf.default_value, rf)
-                ret.lstFilterDatas.Add(rfv2)
+                Dim rfvDefault As New XPRReportFilterValue(rf.default_value, rf)
+                ret.lstFilterDatas.Add(rfvDefault)
             End If
         Next
 
