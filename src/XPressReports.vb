@@ -36,7 +36,7 @@ Public Class XPressReports
 
 	Private m_sServiceHostName As String = "", m_iXPRPort As Integer,
 		m_sClientName As String = ""
-	Private _validateCertificate As Boolean = False, _certificateIdentitiy As String = "XPressReportsService"
+	Private _validateCertificate As Boolean = False, _certificateIdentity As String = "XPressReportsService"
 
 	Private m_bUseWindowsAuth As Boolean = False
 
@@ -109,7 +109,7 @@ Public Class XPressReports
 		_username = sUsername
 		_password = sPassword
 		_validateCertificate = bValidateCertID
-		_certificateIdentitiy = sCertIdentity
+		_certificateIdentity = sCertIdentity
 
 		m_bUseWindowsAuth = bUseWindowsAuth
 
@@ -526,7 +526,7 @@ Public Class XPressReports
 				remoteAddress = New EndpointAddress(BuildEndpointURL(m_sServiceHostName, m_iXPRPort))
 			Else
 				If _validateCertificate = False Then
-					remoteAddress = New EndpointAddress(New Uri(BuildEndpointURL(m_sServiceHostName, m_iXPRPort)), System.ServiceModel.EndpointIdentity.CreateDnsIdentity(_certificateIdentitiy))
+					remoteAddress = New EndpointAddress(New Uri(BuildEndpointURL(m_sServiceHostName, m_iXPRPort)), System.ServiceModel.EndpointIdentity.CreateDnsIdentity(_certificateIdentity))
 				Else
 					remoteAddress = New EndpointAddress(BuildEndpointURL(m_sServiceHostName, m_iXPRPort))
 				End If
@@ -1003,7 +1003,7 @@ Public Class XPressReports
 	End Sub
 
 	Private Sub CreateReport(rptRep As Reportman.Reporting.Report,
-		 sDataSetName As String, ByVal eOuputFormat As modXPressReportsEnums.REPORT_OUTPUT_FORMAT,
+		 sDataSetName As String, ByVal eOutputFormat As modXPressReportsEnums.REPORT_OUTPUT_FORMAT,
 		 ByRef sOutputFile As String, ByVal ReportName As String, sReportQueries As List(Of String),
 		 aoParamNames() As Object, aoParamValues() As Object, sConnectionName As String,
 		 sConnectionString As String,
@@ -1073,7 +1073,7 @@ Public Class XPressReports
 					End Try
 				Next
 			End If
-			Select Case eOuputFormat
+			Select Case eOutputFormat
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_REPORTMAN_PREVIEW
 					Throw New NotImplementedException("Had to remove this feature for now. Won't work over the network")
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PRINTER_DIRECT
@@ -1208,7 +1208,7 @@ Public Class XPressReports
 
 
 	Private Sub CreateReportFromStream(strReport As IO.Stream,
-		 sDataSetName As String, ByVal eOuputFormat As modXPressReportsEnums.REPORT_OUTPUT_FORMAT,
+		 sDataSetName As String, ByVal eOutputFormat As modXPressReportsEnums.REPORT_OUTPUT_FORMAT,
 		 ByRef sOutputFile As String, ByVal ReportName As String, sReportQueries As List(Of String),
 		 aoParamNames() As Object, aoParamValues() As Object, sConnectionName As String,
 		 sConnectionString As String,
@@ -1224,7 +1224,7 @@ Public Class XPressReports
 		Try
 
 			rptRep.LoadFromStream(strReport)
-			CreateReport(rptRep, sDataSetName, eOuputFormat, sOutputFile, ReportName,
+			CreateReport(rptRep, sDataSetName, eOutputFormat, sOutputFile, ReportName,
 	sReportQueries, aoParamNames, aoParamValues, sConnectionName,
 		 sConnectionString, bShowPrintDialog, sErr, bShowError, bmpPreview, iPage, printSettings, rv, iLimitPreviewOnPageOne, iCommandTimeout)
 		Catch ex As Exception
@@ -1237,10 +1237,10 @@ Public Class XPressReports
 
 	Public Shared Function SerializePrintSettings(ByVal ps As System.Drawing.Printing.PrinterSettings) As String
 		Try
-			Dim x As New System.Xml.Serialization.XmlSerializer(GetType(System.Drawing.Printing.PrinterSettings))
+			Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(System.Drawing.Printing.PrinterSettings))
 			Dim SB As New System.Text.StringBuilder()
 			Using SW As System.IO.StringWriter = New System.IO.StringWriter(SB)
-				x.Serialize(SW, ps)
+				serializer.Serialize(SW, ps)
 			End Using
 			Return SB.ToString
 		Catch ex As Exception
@@ -1250,12 +1250,11 @@ Public Class XPressReports
 
 	Public Shared Function DeSerializePrintSettings(ByVal psSerialized As String) As System.Drawing.Printing.PrinterSettings
 		Dim ps As System.Drawing.Printing.PrinterSettings = Nothing
-		Dim s As String = psSerialized
 		Try
-			If Not String.IsNullOrEmpty(s) Then
-				Dim x As New System.Xml.Serialization.XmlSerializer(GetType(System.Drawing.Printing.PrinterSettings))
-				Using sr As New System.IO.StringReader(s)
-					ps = x.Deserialize(sr)
+			If Not String.IsNullOrEmpty(psSerialized) Then
+				Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(System.Drawing.Printing.PrinterSettings))
+				Using sr As New System.IO.StringReader(psSerialized)
+					ps = serializer.Deserialize(sr)
 				End Using
 			End If
 		Catch ex As Exception
@@ -1336,8 +1335,8 @@ Public Class XPressReports
 			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Or
 				rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.EXCEL Or
 				rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.PDF Then
-				Dim sErl As String = ""
-				dt = g_DbAppConn.GetDataTableBySQL(sSQL, Nothing, Nothing, sErl)
+				Dim sQueryErr As String = ""
+				dt = g_DbAppConn.GetDataTableBySQL(sSQL, Nothing, Nothing, sQueryErr)
 				If dt Is Nothing Then
 					sErr = "No Data Available"
 					Return False
@@ -1415,22 +1414,22 @@ Public Class XPressReports
 				eOutputType = -1
 			End If
 
-			Dim bmpppreview As Bitmap = Nothing
+			Dim bmpPreview As Bitmap = Nothing
 			If rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.PDF Then
 				'PDF - Can handle Portrait and Landsape natively. - except for Multiple Width Reports, but we will not worry about that here.
 				If eOutputType < 0 Then eOutputType = modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_PDF
 				Using sms As New IO.MemoryStream(baParamData)
-					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpppreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
+					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpPreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
 				End Using
 			ElseIf rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.CSV Then
 				If eOutputType < 0 Then eOutputType = modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_CSV
 				Using sms As New IO.MemoryStream(baParamData)
-					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpppreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
+					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpPreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
 				End Using
 			ElseIf rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.EXCEL Then
 				If eOutputType < 0 Then eOutputType = modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_XLS
 				Using sms As New IO.MemoryStream(baParamData)
-					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpppreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
+					CreateReportFromStream(sms, "", eOutputType, sTempOutput, "", lstSQL, aoParamNames, aoParamValues, ConnectionName, g_DbAppConn.ConnectionString, False, sErr, False, bmpPreview, 0, PrinterSetting, rv, rep.limit_preview_page_one, rep.command_timeout)
 				End Using
 			End If
 			bSuccess = String.IsNullOrEmpty(sErr)
@@ -1481,17 +1480,17 @@ Public Class XPressReports
 
 
 			If bStartDate Then
-				Dim tmp As Date = rd.start_date
+				Dim dtStartDate As Date = rd.start_date
 				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, ":PSearchDate", ("@StartDate"), "")
 				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, ":PStartDate", ("@StartDate"), "")
-				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, "@StartDate", Format(tmp, "yyyy-MM-dd"), "")
+				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, "@StartDate", Format(dtStartDate, "yyyy-MM-dd"), "")
 			End If
 
 			If bEndDate Then
-				Dim tmp As Date = rd.end_date
+				Dim dtEndDate As Date = rd.end_date
 				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, ":PEndDate", ("@EndDate"), "")
 				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, ":EndDate", ("@EndDate"), "")
-				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, "@EndDate", Format(tmp, "yyyy-MM-dd"), "")
+				bSuccess = cDbReports.ReplaceFilterWithDirectValue(sSQL, "@EndDate", Format(dtEndDate, "yyyy-MM-dd"), "")
 			End If
 
 
@@ -1574,7 +1573,7 @@ Public Class XPressReports
 				oWS.Cells(1, c + 1).Value = sHeaderRow
 			Next
 			'Write data columns
-			Dim sc As String = ""
+			Dim sCellAddress As String = ""
 			Dim bHasImageData As Boolean = False
 			For Each dc As DataColumn In dt.Columns
 				If dc.DataType.ToString = "System.Byte[]" Then
@@ -1614,8 +1613,8 @@ Public Class XPressReports
 			For r As Integer = 0 To dt.Rows.Count - 1
 				Dim nRowHeight As Integer = -1
 				For c As Integer = 0 To dt.Columns.Count - 1
-					sc = num2col(c + 1)
-					sc = sc & (r + 2).ToString
+					sCellAddress = num2col(c + 1)
+					sCellAddress = sCellAddress & (r + 2).ToString
 					If Not IsDBNull(dt.Rows(r)(c)) Then
 						If TypeOf (dt.Rows(r)(c)) Is Byte() Then
 							Dim img As System.Drawing.Image
@@ -1632,7 +1631,7 @@ Public Class XPressReports
 							excelImage.From.RowOff = ExcelHelper.Pixel2MTU(1)
 							excelImage.SetSize(img.Width, img.Height)
 						Else
-							oWS.Cells(sc).Value = dt.Rows(r)(c)
+							oWS.Cells(sCellAddress).Value = dt.Rows(r)(c)
 						End If
 					End If
 				Next
@@ -2463,7 +2462,7 @@ Public Class XPressReports
 
 	Public Shared Function SaveImageToTempFile(iPicture As System.Drawing.Image) As String
 
-		Dim iImageSavePath As String = ""
+		Dim sImageSavePath As String = ""
 		Dim sExt As String = ""
 
 		Try
@@ -2487,14 +2486,14 @@ Public Class XPressReports
 				sExt = ".wmf"
 			End If
 
-			iImageSavePath = IO.Path.GetTempFileName
-			iImageSavePath = iImageSavePath.Replace(".tmp", sExt)
-			iPicture.Save(iImageSavePath)
+			sImageSavePath = IO.Path.GetTempFileName
+			sImageSavePath = sImageSavePath.Replace(".tmp", sExt)
+			iPicture.Save(sImageSavePath)
 
 		Catch ex As Exception
-			iImageSavePath = ""
+			sImageSavePath = ""
 		End Try
-		Return iImageSavePath
+		Return sImageSavePath
 	End Function
 
 	Public Function Connect() As Boolean Implements IXPressReports.Connect
@@ -2620,7 +2619,7 @@ Public Class XPressReports
 		If bClient Then
 			Return XPressReportsProxy().EndGetDataTableBySQLFromAppDBAsync(ar)
 		End If
-		Dim oReport As GetDataTableBySQLFromAppDBDataContract = Nothing
+		Dim oQueryContract As GetDataTableBySQLFromAppDBDataContract = Nothing
 		Try
 			If Not ar Is Nothing Then
 				Using asr As GetDataTableBySQLFromAppDBAsyncResult = CType(ar, GetDataTableBySQLFromAppDBAsyncResult)
@@ -2628,7 +2627,7 @@ Public Class XPressReports
 					If Not asr.Exception Is Nothing Then
 						Throw asr.Exception
 					End If
-					oReport = asr.GetDataTableBySQLFromAppDBDataContract
+					oQueryContract = asr.GetDataTableBySQLFromAppDBDataContract
 				End Using
 			Else
 				Throw New ArgumentNullException("IAsyncResult parameter is null in call to EndGetDataTableBySQLFromAppDB.")
@@ -2636,7 +2635,7 @@ Public Class XPressReports
 		Catch ex As Exception
 			Throw New FaultException(ex.Message)
 		End Try
-		Return oReport
+		Return oQueryContract
 	End Function
 
 	Public Function CancelGenerateReportAsync(ct As System.Threading.CancellationToken) As IAsyncResult Implements IXPressReports.CancelGenerateReportAsync
@@ -2651,8 +2650,8 @@ Public Class XPressReports
 
 		Try
 			asr = CType(state, GetDataTableBySQLFromAppDBAsyncResult)
-			Dim oReport As GetDataTableBySQLFromAppDBDataContract = asr.GetDataTableBySQLFromAppDBDataContract
-			oReport.DTResult = GetDataTableBySQLFromAppDB(oReport.sSQL, oReport.sErr)
+			Dim oQueryContract As GetDataTableBySQLFromAppDBDataContract = asr.GetDataTableBySQLFromAppDBDataContract
+			oQueryContract.DTResult = GetDataTableBySQLFromAppDB(oQueryContract.sSQL, oQueryContract.sErr)
 		Catch ex As Exception
 			asr.Exception = ex
 		Finally
@@ -2716,8 +2715,8 @@ Public Class XPressReports
 		Else
 			Dim callback As IXPressReportsCallbacks = OperationContext.Current.GetCallbackChannel(Of IXPressReportsCallbacks)()
 			Dim sClientAddress As String = ""
-			Dim e As System.ServiceModel.Channels.RemoteEndpointMessageProperty = OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name)
-			sClientAddress = " " & e?.Address
+			Dim remoteEndpoint As System.ServiceModel.Channels.RemoteEndpointMessageProperty = OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name)
+			sClientAddress = " " & remoteEndpoint?.Address
 			Dim ConnInfo As New KeyValuePair(Of String, IXPressReportsCallbacks)(sClientAddress, callback)
 			connectedClients.TryAdd(callback.GetHashCode, ConnInfo)
 			Dim communicationObject As ICommunicationObject = CType(callback, ICommunicationObject)
