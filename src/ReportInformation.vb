@@ -259,7 +259,7 @@ Public Class ReportInformation
       version = NullToInteger(dr("version"), -1)
       is_default = NullToBoolean(dr("is_default"))
       visible = NullToBoolean(dr("visible"))
-      report_engine_type = NullToInteger(dr("report_engine_type"), 1)
+      report_engine_type = NullToInteger(dr("report_engine_type"), Global.XPressReports.modXPressReportsEnums.ReportEngine.ReportManager)
       report_file_type = NullToInteger(dr("report_file_type"), -1)
       sort_order = NullToInteger(dr("sort_order"), -1)
       name = NullToString(dr("name"), "")

@@ -270,7 +270,7 @@ Public Class XPressReports
 		End Function
 
 		Function CreateFilter(fil As XPRFilter, ByRef sErr As String, Optional ByRef iLastInsertedId As Integer = -1) As Boolean Implements IXPressReports.CreateFilter
-			Return CType(Channel, IcDbReports).CreateFilter(fil, sErr, iLastInsertedId)
+			Return Channel.CreateFilter(fil, sErr, iLastInsertedId)
 		End Function
 
 		Public Function CreateScheduledReport(sr As ScheduledReport, ByRef sErr As String, ByRef iReportID As Integer) As Boolean Implements IXPressReports.CreateScheduledReport
@@ -278,23 +278,23 @@ Public Class XPressReports
 		End Function
 
 		Public Function DeleteFile(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteFile
-			Return CType(Channel, IcDbReports).DeleteFile(iID, sErr)
+			Return Channel.DeleteFile(iID, sErr)
 		End Function
 
 		Public Function DeleteFilter(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteFilter
-			Return CType(Channel, IcDbReports).DeleteFilter(iID, sErr)
+			Return Channel.DeleteFilter(iID, sErr)
 		End Function
 
 		Public Function DeleteReport(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteReport
-			Return CType(Channel, IcDbReports).DeleteReport(iID, sErr)
+			Return Channel.DeleteReport(iID, sErr)
 		End Function
 
 		Public Function DeleteScheduledReport(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteScheduledReport
-			Return CType(Channel, IcDbReports).DeleteScheduledReport(iID, sErr)
+			Return Channel.DeleteScheduledReport(iID, sErr)
 		End Function
 
 		Public Function DeleteSection(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteSection
-			Return CType(Channel, IcDbReports).DeleteSection(iID, sErr)
+			Return Channel.DeleteSection(iID, sErr)
 		End Function
 
 		Public Function GetAllFilterInfo(ByRef sErr As String) As List(Of XPRFilter) Implements IXPressReports.GetAllFilterInfo
@@ -302,23 +302,23 @@ Public Class XPressReports
 		End Function
 
 		Function GetFileList(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetFileList
-			Return CType(Channel, IcDbReports).GetFileList(sErr)
+			Return Channel.GetFileList(sErr)
 		End Function
 
 		Function GetFiltersList(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetFiltersList
-			Return CType(Channel, IcDbReports).GetFiltersList(sErr)
+			Return Channel.GetFiltersList(sErr)
 		End Function
 
 		Function GetListOfFiles(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetListOfFiles
-			Return CType(Channel, IcDbReports).GetListOfFiles(sErr)
+			Return Channel.GetListOfFiles(sErr)
 		End Function
 
 		Function GetListOfFilters(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetListOfFilters
-			Return CType(Channel, IcDbReports).GetListOfFilters(sErr)
+			Return Channel.GetListOfFilters(sErr)
 		End Function
 
 		Function GetListOfFiltersFromIDs(liwiReports As List(Of Integer), Optional sErr As String = "") As List(Of XPRFilter) Implements IXPressReports.GetListOfFiltersFromIDs
-			Return CType(Channel, IcDbReports).GetListOfFiltersFromIDs(liwiReports, sErr)
+			Return Channel.GetListOfFiltersFromIDs(liwiReports, sErr)
 		End Function
 
 		Public Function GetVisibleSections(bVisible As Boolean, ByRef sErr As String) As List(Of XPRReportSection) Implements IXPressReports.GetVisibleSections
@@ -333,42 +333,42 @@ Public Class XPressReports
 		End Function
 
 		Function GetReportType(iId As Integer, Optional ByRef sErr As String = "") As modXPressReportsEnums.ReportEngine Implements IXPressReports.GetReportType
-			Return CType(Channel, IcDbReports).GetReportType(iId, sErr)
+			Return Channel.GetReportType(iId, sErr)
 		End Function
 
 		Function GetScheduledReportsList(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetScheduledReportsList
-			Return CType(Channel, IcDbReports).GetScheduledReportsList(sErr)
+			Return Channel.GetScheduledReportsList(sErr)
 		End Function
 
 		Function LoadFile(iID As Integer, Optional ByRef sErr As String = "") As Hashtable Implements IXPressReports.LoadFile
-			Return CType(Channel, IcDbReports).LoadFile(iID, sErr)
+			Return Channel.LoadFile(iID, sErr)
 		End Function
 
 		Function LoadFilter(iID As Integer, Optional ByRef sErr As String = "") As XPRFilter Implements IXPressReports.LoadFilter
-			Return CType(Channel, IcDbReports).LoadFilter(iID, sErr)
+			Return Channel.LoadFilter(iID, sErr)
 		End Function
 
 		Function LoadReport(iID As Integer, Optional ByRef sErr As String = "") As ReportInformation Implements IXPressReports.LoadReport
-			Return CType(Channel, IcDbReports).LoadReport(iID, sErr)
+			Return Channel.LoadReport(iID, sErr)
 		End Function
 
 		Function LoadReportByName(sName As String, Optional ByRef sErr As String = "") As ReportInformation Implements IXPressReports.LoadReportByName
-			Return CType(Channel, IcDbReports).LoadReportByName(sName, sErr)
+			Return Channel.LoadReportByName(sName, sErr)
 		End Function
 
 		Function LoadScheduledReport(iID As Integer, Optional ByRef sErr As String = "") As ScheduledReport Implements IXPressReports.LoadScheduledReport
-			Return CType(Channel, IcDbReports).LoadScheduledReport(iID, sErr)
+			Return Channel.LoadScheduledReport(iID, sErr)
 		End Function
 		Function LoadSection(iID As Integer, Optional ByRef sErr As String = "") As XPRReportSection Implements IXPressReports.LoadSection
-			Return CType(Channel, IcDbReports).LoadSection(iID, sErr)
+			Return Channel.LoadSection(iID, sErr)
 		End Function
 
 		Function RemoveSection(iSectionId As String, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.RemoveSection
-			Return CType(Channel, IcDbReports).RemoveSection(iSectionId, sErr)
+			Return Channel.RemoveSection(iSectionId, sErr)
 		End Function
 
 		Function SaveNewOrClonedFile(lsFields As List(Of String), loData As List(Of Object), ByRef sErr As String, Optional ByRef iLastInsertedId As Integer = -1) As Boolean Implements IXPressReports.SaveNewOrClonedFile
-			Return CType(Channel, IcDbReports).SaveNewOrClonedFile(lsFields, loData, sErr, iLastInsertedId)
+			Return Channel.SaveNewOrClonedFile(lsFields, loData, sErr, iLastInsertedId)
 		End Function
 
 		Public Function SaveNewOrClonedReport(lsFields As List(Of String), loData As List(Of Object), ByRef sErr As String, ByRef iLastInsertedId As Integer, liwiFilters As List(Of Ralvaria.Forms.ItemWithID)) As Object Implements IXPressReports.SaveNewOrClonedReport
@@ -376,7 +376,7 @@ Public Class XPressReports
 		End Function
 
 		Function SaveReportToSection(iReportID As Integer, iSectionId As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.SaveReportToSection
-			Return CType(Channel, IcDbReports).SaveReportToSection(iReportID, iSectionId, sErr)
+			Return Channel.SaveReportToSection(iReportID, iSectionId, sErr)
 		End Function
 
 		Function SQLExport(liReports As List(Of Integer), bIncludeFilters As Boolean, sFilePath As String, sReportFilesSQLFilePath As String, ByRef sErr As String) As String Implements IXPressReports.SQLExport
@@ -392,7 +392,7 @@ Public Class XPressReports
 		End Function
 
 		Function UpdateIndicies(htOrder As Hashtable, iReportId As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.UpdateIndicies
-			Return CType(Channel, IcDbReports).UpdateIndicies(htOrder, iReportId, sErr)
+			Return Channel.UpdateIndicies(htOrder, iReportId, sErr)
 		End Function
 
 		Function UpdateReport(lsFields As List(Of String), loData As List(Of Object), iRowId As Integer, ByRef sErr As String, lwiFilters As List(Of ItemWithID)) As Boolean Implements IXPressReports.UpdateReport
@@ -412,7 +412,7 @@ Public Class XPressReports
 		End Function
 
 		Function VerifyReportmanFileDataExists(iId As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.VerifyReportmanFileDataExists
-			Return CType(Channel, IcDbReports).VerifyReportmanFileDataExists(iId, sErr)
+			Return Channel.VerifyReportmanFileDataExists(iId, sErr)
 		End Function
 		Function CreateOrLookupTableRercordFromIDAndName(sIDValue As String, sNameValue As String, sTablename As String, sfieldname As String, bPartialNameSearch As Boolean, Optional conn As Common.DbConnection = Nothing, Optional trans As Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As Integer Implements IXPressReports.CreateOrLookupTableRercordFromIDAndName
 			Return Channel.CreateOrLookupTableRercordFromIDAndName(sIDValue, sNameValue, sTablename, sfieldname, bPartialNameSearch, conn, trans, sErr)
@@ -424,10 +424,10 @@ Public Class XPressReports
 			Return Channel.DoRecordsExist(sSQL, oParamaters, conn, trans, sErr)
 		End Function
 		Function ExecuteNonQuery(ByRef sSQL As String, Optional ByRef sErr As String = "", Optional connection As Common.DbConnection = Nothing, Optional transaction As Common.DbTransaction = Nothing) As Integer Implements IXPressReports.ExecuteNonQuery
-			Return CType(Channel, IcDb).ExecuteNonQuery(sSQL, sErr, connection, transaction)
+			Return Channel.ExecuteNonQuery(sSQL, sErr, connection, transaction)
 		End Function
 		Function ExecuteNonQuery(ByRef sSQL As String, lstParams As List(Of Common.DbParameter), Optional ByRef sErr As String = "", Optional connection As Common.DbConnection = Nothing, Optional transaction As Common.DbTransaction = Nothing) As Integer Implements IXPressReports.ExecuteNonQuery
-			Return CType(Channel, IcDb).ExecuteNonQuery(sSQL, lstParams, sErr, connection, transaction)
+			Return Channel.ExecuteNonQuery(sSQL, lstParams, sErr, connection, transaction)
 		End Function
 		Function ExecuteStoredProcedure(ByRef sProcedureName As String, ByRef lstParams As List(Of Common.DbParameter), Optional ByRef sErr As String = "", Optional connection As Common.DbConnection = Nothing, Optional transaction As Common.DbTransaction = Nothing) As Integer Implements IXPressReports.ExecuteStoredProcedure
 			Return Channel.ExecuteStoredProcedure(sProcedureName, lstParams, sErr, connection, transaction)
@@ -436,10 +436,10 @@ Public Class XPressReports
 			Return Channel.GetDataRowsBySQL(sSQL, conn, trans, sErr)
 		End Function
 		Function GetDataTableBySQL(sSQL As String, Optional conn As Common.DbConnection = Nothing, Optional trans As Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As DataTable Implements IXPressReports.GetDataTableBySQL
-			Return CType(Channel, IcDb).GetDataTableBySQL(sSQL, Nothing, Nothing, sErr)
+			Return Channel.GetDataTableBySQL(sSQL, Nothing, Nothing, sErr)
 		End Function
 		Function GetDataTableBySQL(sSQL As String, lstParams As List(Of Common.DbParameter), Optional conn As Common.DbConnection = Nothing, Optional trans As Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As DataTable Implements IXPressReports.GetDataTableBySQL
-			Return CType(Channel, IcDb).GetDataTableBySQL(sSQL, lstParams, Nothing, Nothing, sErr)
+			Return Channel.GetDataTableBySQL(sSQL, lstParams, Nothing, Nothing, sErr)
 		End Function
 		Function GetExceptionText(e As Exception, Optional iDepth As Integer = 5) As String Implements IXPressReports.GetExceptionText
 			Return Channel.GetExceptionText(e, iDepth)
@@ -1126,14 +1126,14 @@ Public Class XPressReports
 						sOutputFile = sOutputFile & ".csv"
 					End If
 					rptRep.AsyncExecution = False
-					Dim prCsv As New PrintOutExcel With {.OneSheet = True, .FileName = sOutputFile, .ExcelFormat = CType(6, ExcelFileFormat)}
+					Dim prCsv As New PrintOutExcel With {.OneSheet = True, .FileName = sOutputFile, .ExcelFormat = ExcelFileFormat.xlCSV}
 					prCsv.Print(rptRep.MetaFile)
 				Case modXPressReportsEnums.REPORT_OUTPUT_FORMAT.FORMAT_XLS
 					If modByteFunctions.Right(sOutputFile, 5).ToLower <> ".xlsx" Then
 						sOutputFile = sOutputFile & ".xlsx"
 					End If
 					rptRep.AsyncExecution = False
-					Dim prExcel As New PrintOutExcel With {.FileName = sOutputFile, .OneSheet = True, .ExcelFormat = CType(51, ExcelFileFormat)}
+					Dim prExcel As New PrintOutExcel With {.FileName = sOutputFile, .OneSheet = True, .ExcelFormat = ExcelFileFormat.xlOpenXMLWorkbook}
 					prExcel.Print(rptRep.MetaFile)
 				Case Else
 					MsgBox("Unknown Format for Report Generation.")
@@ -1787,7 +1787,7 @@ Public Class XPressReports
 
 	Public Function CreateFilter(fil As XPRFilter, ByRef sErr As String, Optional ByRef iLastInsertedId As Integer = -1) As Boolean Implements IXPressReports.CreateFilter
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).CreateFilter(fil, sErr, iLastInsertedId)
+			Return XPressReportsProxy().CreateFilter(fil, sErr, iLastInsertedId)
 		Else
 			LogXPressReportsEvent("CreateFilter")
 			Dim bSuccess As Boolean = False
@@ -1814,7 +1814,7 @@ Public Class XPressReports
 
 	Public Function DeleteFile(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteFile
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).DeleteFile(iID, sErr)
+			Return XPressReportsProxy().DeleteFile(iID, sErr)
 		Else
 			LogXPressReportsEvent("DeleteFile")
 			Dim bSuccess As Boolean = False
@@ -1828,7 +1828,7 @@ Public Class XPressReports
 
 	Public Function DeleteFilter(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteFilter
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).DeleteFilter(iID, sErr)
+			Return XPressReportsProxy().DeleteFilter(iID, sErr)
 		Else
 			LogXPressReportsEvent("DeleteFile")
 			Dim bSuccess As Boolean = False
@@ -1842,7 +1842,7 @@ Public Class XPressReports
 
 	Public Function DeleteReport(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteReport
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).DeleteReport(iID, sErr)
+			Return XPressReportsProxy().DeleteReport(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Dim bSuccess As Boolean = False
@@ -1856,7 +1856,7 @@ Public Class XPressReports
 
 	Public Function DeleteScheduledReport(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteScheduledReport
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).DeleteScheduledReport(iID, sErr)
+			Return XPressReportsProxy().DeleteScheduledReport(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Dim bSuccess As Boolean = g_DbReportConn.DeleteScheduledReport(iID, sErr)
@@ -1869,7 +1869,7 @@ Public Class XPressReports
 
 	Public Function DeleteSection(iID As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.DeleteSection
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).DeleteSection(iID, sErr)
+			Return XPressReportsProxy().DeleteSection(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Dim bSuccess As Boolean = False
@@ -1892,7 +1892,7 @@ Public Class XPressReports
 
 	Public Function GetFileList(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetFileList
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetFileList(sErr)
+			Return XPressReportsProxy().GetFileList(sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetFileList(sErr)
@@ -1901,7 +1901,7 @@ Public Class XPressReports
 
 	Public Function GetFiltersList(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetFiltersList
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetFiltersList(sErr)
+			Return XPressReportsProxy().GetFiltersList(sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetFiltersList(sErr)
@@ -1910,7 +1910,7 @@ Public Class XPressReports
 
 	Public Function GetListOfFiles(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetListOfFiles
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetListOfFiles(sErr)
+			Return XPressReportsProxy().GetListOfFiles(sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetListOfFiles(sErr)
@@ -1919,7 +1919,7 @@ Public Class XPressReports
 
 	Public Function GetListOfFilters(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetListOfFilters
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetListOfFilters(sErr)
+			Return XPressReportsProxy().GetListOfFilters(sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetListOfFilters(sErr)
@@ -1928,7 +1928,7 @@ Public Class XPressReports
 
 	Public Function GetListOfFiltersFromIDs(liwiReports As List(Of Integer), Optional sErr As String = "") As List(Of XPRFilter) Implements IXPressReports.GetListOfFiltersFromIDs
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetListOfFiltersFromIDs(liwiReports, sErr)
+			Return XPressReportsProxy().GetListOfFiltersFromIDs(liwiReports, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetListOfFiltersFromIDs(liwiReports, sErr)
@@ -1973,7 +1973,7 @@ Public Class XPressReports
 
 	Public Function GetReportType(iId As Integer, Optional ByRef sErr As String = "") As modXPressReportsEnums.ReportEngine Implements IXPressReports.GetReportType
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetReportType(iId, sErr)
+			Return XPressReportsProxy().GetReportType(iId, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetReportType(iId, sErr)
@@ -1982,7 +1982,7 @@ Public Class XPressReports
 
 	Public Function GetScheduledReportsList(Optional sErr As String = "") As List(Of ItemWithID) Implements IXPressReports.GetScheduledReportsList
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).GetScheduledReportsList(sErr)
+			Return XPressReportsProxy().GetScheduledReportsList(sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetScheduledReportsList(sErr)
@@ -1991,7 +1991,7 @@ Public Class XPressReports
 
 	Public Function LoadFile(iID As Integer, Optional ByRef sErr As String = "") As Hashtable Implements IXPressReports.LoadFile
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).LoadFile(iID, sErr)
+			Return XPressReportsProxy().LoadFile(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.LoadFile(iID, sErr)
@@ -2000,7 +2000,7 @@ Public Class XPressReports
 
 	Public Function LoadFilter(iID As Integer, Optional ByRef sErr As String = "") As XPRFilter Implements IXPressReports.LoadFilter
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).LoadFilter(iID, sErr)
+			Return XPressReportsProxy().LoadFilter(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.LoadFilter(iID, sErr)
@@ -2009,7 +2009,7 @@ Public Class XPressReports
 
 	Public Function LoadReport(iID As Integer, Optional ByRef sErr As String = "") As ReportInformation Implements IXPressReports.LoadReport
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).LoadReport(iID, sErr)
+			Return XPressReportsProxy().LoadReport(iID, sErr)
 		Else
 			Dim rep As ReportInformation = g_DbReportConn.LoadReport(iID, sErr)
 			LogXPressReportsEvent("LoadReport: " & iID)
@@ -2019,7 +2019,7 @@ Public Class XPressReports
 
 	Public Function LoadReportByName(sName As String, Optional ByRef sErr As String = "") As ReportInformation Implements IXPressReports.LoadReportByName
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).LoadReportByName(sName, sErr)
+			Return XPressReportsProxy().LoadReportByName(sName, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.LoadReportByName(sName, sErr)
@@ -2028,7 +2028,7 @@ Public Class XPressReports
 
 	Public Function LoadScheduledReport(iID As Integer, Optional ByRef sErr As String = "") As ScheduledReport Implements IXPressReports.LoadScheduledReport
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).LoadScheduledReport(iID, sErr)
+			Return XPressReportsProxy().LoadScheduledReport(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.LoadScheduledReport(iID, sErr)
@@ -2037,7 +2037,7 @@ Public Class XPressReports
 
 	Public Function LoadSection(iID As Integer, Optional ByRef sErr As String = "") As XPRReportSection Implements IXPressReports.LoadSection
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).LoadSection(iID, sErr)
+			Return XPressReportsProxy().LoadSection(iID, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.LoadSection(iID, sErr)
@@ -2046,7 +2046,7 @@ Public Class XPressReports
 
 	Public Function RemoveSection(iSectionId As String, Optional ByRef serr As String = "") As Boolean Implements IXPressReports.RemoveSection
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).RemoveSection(iSectionId, serr)
+			Return XPressReportsProxy().RemoveSection(iSectionId, serr)
 		Else
 			LogXPressReportsEvent()
 			Dim bSuccess As Boolean = False
@@ -2060,7 +2060,7 @@ Public Class XPressReports
 
 	Public Function SaveNewOrClonedFile(lsFields As List(Of String), loData As List(Of Object), ByRef sErr As String, Optional ByRef iLastInsertedId As Integer = -1) As Boolean Implements IXPressReports.SaveNewOrClonedFile
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).SaveNewOrClonedFile(lsFields, loData, sErr, iLastInsertedId)
+			Return XPressReportsProxy().SaveNewOrClonedFile(lsFields, loData, sErr, iLastInsertedId)
 		Else
 			LogXPressReportsEvent()
 			Dim bSuccess As Boolean = False
@@ -2093,7 +2093,7 @@ Public Class XPressReports
 
 	Public Function SaveReportToSection(iReportID As Integer, iSectionId As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.SaveReportToSection
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).SaveReportToSection(iReportID, iSectionId, sErr)
+			Return XPressReportsProxy().SaveReportToSection(iReportID, iSectionId, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.SaveReportToSection(iReportID, iSectionId, sErr)
@@ -2148,7 +2148,7 @@ Public Class XPressReports
 
 	Public Function UpdateIndicies(htOrder As Hashtable, iReportId As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.UpdateIndicies
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).UpdateIndicies(htOrder, iReportId, sErr)
+			Return XPressReportsProxy().UpdateIndicies(htOrder, iReportId, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.UpdateIndicies(htOrder, iReportId, sErr)
@@ -2222,7 +2222,7 @@ Public Class XPressReports
 
 	Public Function VerifyReportmanFileDataExists(iId As Integer, Optional ByRef sErr As String = "") As Boolean Implements IXPressReports.VerifyReportmanFileDataExists
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDbReports).VerifyReportmanFileDataExists(iId, sErr)
+			Return XPressReportsProxy().VerifyReportmanFileDataExists(iId, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.VerifyReportmanFileDataExists(iId, sErr)
@@ -2261,7 +2261,7 @@ Public Class XPressReports
 		Dim sErr As String = ""
 		Try
 			If bClient Then
-				dt = CType(XPressReportsProxy(), IcDb).GetDataTableBySQL(sSQL, Nothing, Nothing, sErr)
+				dt = XPressReportsProxy().GetDataTableBySQL(sSQL, Nothing, Nothing, sErr)
 			Else
 				dt = g_DbReportConn.GetDataTableBySQL(sSQL, Nothing, Nothing, sErr)
 			End If
@@ -2341,7 +2341,7 @@ Public Class XPressReports
 
 	Public Function ExecuteNonQuery(ByRef sSQL As String, Optional ByRef sErr As String = "", Optional connection As Common.DbConnection = Nothing, Optional transaction As Common.DbTransaction = Nothing) As Integer Implements IXPressReports.ExecuteNonQuery
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDb).ExecuteNonQuery(sSQL, sErr, connection, transaction)
+			Return XPressReportsProxy().ExecuteNonQuery(sSQL, sErr, connection, transaction)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.ExecuteNonQuery(sSQL, sErr, connection, transaction)
@@ -2350,7 +2350,7 @@ Public Class XPressReports
 
 	Public Function ExecuteNonQuery(ByRef sSQL As String, lstParams As List(Of Common.DbParameter), Optional ByRef sErr As String = "", Optional connection As Common.DbConnection = Nothing, Optional transaction As Common.DbTransaction = Nothing) As Integer Implements IXPressReports.ExecuteNonQuery
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDb).ExecuteNonQuery(sSQL, lstParams, sErr, connection, transaction)
+			Return XPressReportsProxy().ExecuteNonQuery(sSQL, lstParams, sErr, connection, transaction)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.ExecuteNonQuery(sSQL, lstParams, sErr, connection, transaction)
@@ -2368,7 +2368,7 @@ Public Class XPressReports
 
 	Public Function GetDataRowsBySQL(sSQL As String, Optional conn As Common.DbConnection = Nothing, Optional trans As Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As DataRowCollection Implements IXPressReports.GetDataRowsBySQL
 		If bClient Then
-			Dim dt As DataTable = CType(XPressReportsProxy(), IcDb).GetDataTableBySQL(sSQL, conn, trans, sErr)
+			Dim dt As DataTable = XPressReportsProxy().GetDataTableBySQL(sSQL, conn, trans, sErr)
 			If dt IsNot Nothing Then
 				Return dt.Rows
 			Else
@@ -2382,7 +2382,7 @@ Public Class XPressReports
 
 	Public Function GetDataTableBySQL(sSQL As String, Optional conn As Common.DbConnection = Nothing, Optional trans As Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As DataTable Implements IXPressReports.GetDataTableBySQL
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDb).GetDataTableBySQL(sSQL, conn, trans, sErr)
+			Return XPressReportsProxy().GetDataTableBySQL(sSQL, conn, trans, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetDataTableBySQL(sSQL, conn, trans, sErr)
@@ -2391,7 +2391,7 @@ Public Class XPressReports
 
 	Public Function GetDataTableBySQL(sSQL As String, lstParams As List(Of Common.DbParameter), Optional conn As Common.DbConnection = Nothing, Optional trans As Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As DataTable Implements IXPressReports.GetDataTableBySQL
 		If bClient Then
-			Return CType(XPressReportsProxy(), IcDb).GetDataTableBySQL(sSQL, lstParams, conn, trans, sErr)
+			Return XPressReportsProxy().GetDataTableBySQL(sSQL, lstParams, conn, trans, sErr)
 		Else
 			LogXPressReportsEvent()
 			Return g_DbReportConn.GetDataTableBySQL(sSQL, lstParams, conn, trans, sErr)

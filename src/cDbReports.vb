@@ -486,57 +486,57 @@ Public Class cDbReports
         End If
 
         If CheckDBVersion(7) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(7))
+            bMigrationResult = SetMigrationForTablesChange(7)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(8) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(8))
+            bMigrationResult = SetMigrationForTablesChange(8)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(9) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(9))
+            bMigrationResult = SetMigrationForTablesChange(9)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(10) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(10))
+            bMigrationResult = SetMigrationForTablesChange(10)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(11) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(11))
+            bMigrationResult = SetMigrationForTablesChange(11)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(12) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(12))
+            bMigrationResult = SetMigrationForTablesChange(12)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(13) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(13))
+            bMigrationResult = SetMigrationForTablesChange(13)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(14) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(14))
+            bMigrationResult = SetMigrationForTablesChange(14)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(15) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(15))
+            bMigrationResult = SetMigrationForTablesChange(15)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(16) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(16))
+            bMigrationResult = SetMigrationForTablesChange(16)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
         If CheckDBVersion(17) Then
-            bMigrationResult = CBool(SetMigrationForTablesChange(17))
+            bMigrationResult = SetMigrationForTablesChange(17)
             If Not bNeedsDBMigration Then bNeedsDBMigration = bMigrationResult
         End If
 
@@ -1299,7 +1299,7 @@ Public Class cDbReports
         params.Add(NewDbParameter("@id", DbType.Int32, iId))
         Dim dt As DataTable = GetDataTableBySQL(sql, params, Nothing, Nothing, sErr)
         If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
-            iReportType = CType(NullToInteger(dt.Rows(0)("report_engine_type"), -1), ReportEngine)
+            iReportType = CType(NullToInteger(dt.Rows(0)("report_engine_type"), ReportEngine.Unknown), ReportEngine)
         End If
         Return iReportType
     End Function
