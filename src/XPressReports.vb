@@ -1373,7 +1373,6 @@ Public Class XPressReports
 					bSuccess = False
 				End Try
 			ElseIf rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.EXCEL Then
-				Dim db As New cDb
 				bSuccess = WriteDataTableToExcelUsingEPPlus(dt, sTempOutput, sTitle)
 			ElseIf rep.report_file_type = modXPressReportsEnums.OUTPUTMODES.PDF Then
 
@@ -2510,7 +2509,6 @@ Public Class XPressReports
 		End If
 
 		Dim asyncres As ReportGeneratedAsyncResult = Nothing
-		Dim ctsSource As New System.Threading.CancellationTokenSource
 		Try
 			asyncres = New ReportGeneratedAsyncResult(callback, rep, state)
 			System.Threading.ThreadPool.QueueUserWorkItem(AddressOf GenerateReportAsync, asyncres)
@@ -2689,10 +2687,6 @@ Public Class XPressReports
 	End Sub
 
 	Private Sub CloseProxyClient()
-		Dim xprstate As ServiceModel.CommunicationState = Nothing
-		If _XPRProxyClient IsNot Nothing Then
-			xprstate = _XPRProxyClient.State
-		End If
 		If _XPRProxyClient IsNot Nothing AndAlso _XPRProxyClient.State = CommunicationState.Opened Then
 			_XPRProxyClient.Close()
 			_XPRProxyClient = Nothing

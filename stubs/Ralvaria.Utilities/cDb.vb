@@ -27,9 +27,6 @@ Namespace Ralvaria.Utilities
         Protected m_sConnType As String = ""
         Private m_Factory As DbProviderFactory = Nothing
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(sConnString As String, sConnType As String)
             SetConnString(sConnString, sConnType)
         End Sub
