@@ -1870,13 +1870,13 @@ Public Class cDbReports
                     sReports = " xpr_reports.id IN( " & sReportIDs & ") "
                 End If
 
-                Dim drs As DataTable = Nothing
+                Dim dt As DataTable = Nothing
                 Dim sFileInListString As String = ""
                 If sReports <> "" Then
-                    drs = GetDataTableBySQL("SELECT DISTINCT(file_id) as file_id from xpr_reports where " & sReports, conn, trans, sErr)
-                    If Not drs Is Nothing AndAlso drs.Rows.Count > 0 Then
+                    dt = GetDataTableBySQL("SELECT DISTINCT(file_id) as file_id from xpr_reports where " & sReports, conn, trans, sErr)
+                    If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                         sFileInListString = " AND xpr_files.id IN ("
-                        For Each dr As DataRow In drs.Rows
+                        For Each dr As DataRow In dt.Rows
                             sFileInListString &= dr("file_id") & ", "
                         Next
                         sFileInListString = sFileInListString.Substring(0, sFileInListString.Length - 2)
@@ -1887,11 +1887,11 @@ Public Class cDbReports
                 If bIsExportEverything Then
                     writer.WriteLine("DELETE FROM xpr_files;")
                 End If
-                drs = GetDataTableBySQL("SELECT name, CAST(file_data as TEXT) as file_data,is_default,version FROM xpr_files WHERE deleted_at IS NULL " & sFileInListString, conn, , sErr)
+                dt = GetDataTableBySQL("SELECT name, CAST(file_data as TEXT) as file_data,is_default,version FROM xpr_files WHERE deleted_at IS NULL " & sFileInListString, conn, , sErr)
 
-                If drs IsNot Nothing AndAlso drs.Rows.Count > 0 Then
+                If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                     Dim values As String = ""
-                    For Each dr As DataRow In drs.Rows
+                    For Each dr As DataRow In dt.Rows
 
                         values &= NullToInteger(dr("is_default"), -1) & ", "
                         values &= NullToInteger(dr("version"), -1) & ", "
@@ -1905,7 +1905,7 @@ Public Class cDbReports
                         writer.WriteLine(sSQL)
                         values = ""
                     Next
-                    sResult = drs.Rows.Count & " Report Files Exported" & vbCrLf
+                    sResult = dt.Rows.Count & " Report Files Exported" & vbCrLf
                 End If
 
                 writer.WriteLine($"COMMIT;")
@@ -1918,11 +1918,11 @@ Public Class cDbReports
                 If bIsExportEverything Then
                     writer.WriteLine("DELETE FROM xpr_report_sections;")
                 End If
-                drs = GetDataTableBySQL("SELECT name, sort_order,is_default,version   FROM xpr_report_sections WHERE deleted_at IS NULL " & If(sReports <> "", " AND id IN (SELECT parent_section_id FROM xpr_reports WHERE " & sReports & ")", ""), conn, , sErr)
+                dt = GetDataTableBySQL("SELECT name, sort_order,is_default,version   FROM xpr_report_sections WHERE deleted_at IS NULL " & If(sReports <> "", " AND id IN (SELECT parent_section_id FROM xpr_reports WHERE " & sReports & ")", ""), conn, , sErr)
 
-                If drs IsNot Nothing AndAlso drs.Rows.Count > 0 Then
+                If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                     Dim values As String = ""
-                    For Each dr As DataRow In drs.Rows
+                    For Each dr As DataRow In dt.Rows
 
                         values &= NullToInteger(dr("is_default"), -1) & ", "
                         values &= NullToInteger(dr("version"), -1) & ", "
@@ -1937,21 +1937,21 @@ Public Class cDbReports
                         writer.WriteLine(sSQL)
                         values = ""
                     Next
-                    sResult &= drs.Rows.Count & " Report Sections Exported" & vbCrLf
+                    sResult &= dt.Rows.Count & " Report Sections Exported" & vbCrLf
                 End If
 
                 If bIsExportEverything Then
                     writer.WriteLine("DELETE FROM xpr_reports;")
                 End If
-                drs = GetDataTableBySQL("SELECT xf.name as xf_filename, sec.name as section_name, xpr_reports.* " _
+                dt = GetDataTableBySQL("SELECT xf.name as xf_filename, sec.name as section_name, xpr_reports.* " _
                                         & " FROM xpr_reports" _
                                         & " LEFT JOIN xpr_files xf on xf.id = file_id" _
                                         & " LEFT JOIN xpr_report_sections sec ON xpr_reports.parent_section_id = sec.id" _
                                         & " WHERE " & sReports & If(sReports <> "", " AND ", "") & " xpr_reports.deleted_at IS NULL", conn, , sErr)
 
-                If Not drs Is Nothing AndAlso drs.Rows.Count > 0 Then
+                If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                     Dim values As String = ""
-                    For Each dr As DataRow In drs.Rows
+                    For Each dr As DataRow In dt.Rows
                         values &= NullToInteger(dr("is_default"), -1) & ", "
                         values &= NullToInteger(dr("version"), -1) & ", "
                         values &= "'" & NullToInteger(dr("visible"), -1).ToString() & "', "
@@ -1986,7 +1986,7 @@ Public Class cDbReports
                         writer.WriteLine(sSQL)
                         values = ""
                     Next
-                    sResult &= drs.Rows.Count & " Reports Exported" & vbCrLf
+                    sResult &= dt.Rows.Count & " Reports Exported" & vbCrLf
                 End If
 
                 If bIncludeFilters Then
@@ -2003,10 +2003,10 @@ Public Class cDbReports
                         sFilterSQL = "SELECT f.*, r.name AS 'report_name' FROM xpr_reports_filters rf LEFT JOIN xpr_filters f ON f.id = rf.[filter_id] LEFT JOIN xpr_reports r ON r.id = rf.[report_id] WHERE rf.[report_id] IN (" & sReportIDs & ") AND  r.deleted_at IS NULL AND rf.deleted_at IS NULL AND f.deleted_at IS NULL"
                     End If
 
-                    drs = GetDataTableBySQL(sFilterSQL, conn,, sErr)
+                    dt = GetDataTableBySQL(sFilterSQL, conn,, sErr)
                     Dim liFilterIDs As List(Of Integer) = New List(Of Integer)
-                    If Not drs Is Nothing AndAlso drs.Rows.Count > 0 Then
-                        For Each dr As DataRow In drs.Rows
+                    If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
+                        For Each dr As DataRow In dt.Rows
                             Dim bIncludeFilter As Boolean = True
 
                             If liFilterIDs.Contains(NullToInteger(dr("id"), -1)) Then
@@ -2046,7 +2046,7 @@ Public Class cDbReports
                             End If
                         Next
                     End If
-                    sResult &= drs.Rows.Count & " Filters Exported"
+                    sResult &= dt.Rows.Count & " Filters Exported"
 
                     Dim dtReportFilters As DataTable = GetDataTableBySQL("SELECT f.name as filter_name, r.name AS 'report_name', rf.* FROM xpr_reports_filters rf INNER JOIN xpr_filters AS f on f.id = rf.filter_id INNER JOIN xpr_reports AS r on r.id = rf.report_id  WHERE " & sExtraFilter & " rf.deleted_at IS NULL  AND f.deleted_at IS NULL  AND r.deleted_at IS NULL", conn, trans, sErr)
                     If Not dtReportFilters Is Nothing Then
